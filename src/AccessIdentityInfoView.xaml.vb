@@ -1,0 +1,13 @@
+Imports System.Windows.Controls
+
+Partial Public Class AccessIdentityInfoView
+    Inherits UserControl
+
+    ''' <summary>
+    ''' Loads the markup layout. Named elements exist only after this call.
+    ''' </summary>
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+End Class

@@ -1,0 +1,13 @@
+Imports System.Windows.Controls
+
+Partial Public Class EncryptionInfoView
+    Inherits UserControl
+
+    ''' <summary>
+    ''' Builds the markup layout. Named elements are usable only after this call.
+    ''' </summary>
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+End Class
