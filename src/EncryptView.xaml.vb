@@ -16,7 +16,7 @@ Partial Public Class EncryptView
     Private _logHandlerRegistered As Boolean = False
     Private _progressDisplay As Helpers.ProgressDisplayHelper
     Private _isCollectorCollapsed As Boolean = False
-    Private _collectorAnimationTimer As Windows.Threading.DispatcherTimer
+    Private _collectorAnimationTimer As System.Windows.Threading.DispatcherTimer
     Private _collectorAnimationStart As DateTime
     Private _collectorStartHeight As Double
     Private _collectorTargetHeight As Double
@@ -425,11 +425,11 @@ Partial Public Class EncryptView
         If lstLog Is Nothing OrElse lstLog.Items Is Nothing OrElse lstLog.Items.Count = 0 Then Return
 
         ForceLogScrollToEnd()
-        lstLog.Dispatcher.BeginInvoke(Windows.Threading.DispatcherPriority.Loaded,
+        lstLog.Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Loaded,
             New Action(Sub()
                            ForceLogScrollToEnd()
                        End Sub))
-        lstLog.Dispatcher.BeginInvoke(Windows.Threading.DispatcherPriority.ApplicationIdle,
+        lstLog.Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.ApplicationIdle,
             New Action(Sub()
                            ForceLogScrollToEnd()
                        End Sub))
@@ -528,7 +528,7 @@ Partial Public Class EncryptView
 
         _collectorAnimationStart = DateTime.Now
         ' 16 ms gives about 60 updates per second.
-        _collectorAnimationTimer = New Windows.Threading.DispatcherTimer With {
+        _collectorAnimationTimer = New System.Windows.Threading.DispatcherTimer With {
             .Interval = TimeSpan.FromMilliseconds(16)
         }
         AddHandler _collectorAnimationTimer.Tick, AddressOf CollectorAnimation_Tick

@@ -41,11 +41,11 @@ Public Class FtpsTestWindow
     ' ==========================================================
     ' EVENTS
     ' ==========================================================
-    Private Sub btnClearLog_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnClearLog_Click(sender As Object, e As RoutedEventArgs)
         lstLog.Items.Clear()
     End Sub
 
-    Private Async Sub btnRunTest_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub btnRunTest_Click(sender As Object, e As RoutedEventArgs)
         ' Both buttons stay disabled until the run ends, so runs cannot overlap or have the
         ' log cleared mid-run; Finally re-enables them even if the task throws.
         btnRunTest.IsEnabled = False

@@ -23,19 +23,19 @@ Public Class NotesSettingsView
         NotesSettingsHelpSlider.ShowHelp(relativeJsonPath)
     End Sub
 
-    Private Sub DeleteUndoHelp_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub DeleteUndoHelp_Click(sender As Object, e As RoutedEventArgs)
         OpenContextHelp(sender, "Settings/Notes/LoeschenUndWiederherstellen.json")
     End Sub
 
-    Private Sub SecurityHelp_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub SecurityHelp_Click(sender As Object, e As RoutedEventArgs)
         OpenContextHelp(sender, "Settings/Notes/SperrenUndSicherheit.json")
     End Sub
 
-    Private Sub SyncHelp_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub SyncHelp_Click(sender As Object, e As RoutedEventArgs)
         OpenContextHelp(sender, "Settings/Notes/OnlineSynchronisierung.json")
     End Sub
 
-    Private Sub BackupHelp_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub BackupHelp_Click(sender As Object, e As RoutedEventArgs)
         OpenContextHelp(sender, "Settings/Notes/Sicherung.json")
     End Sub
 

@@ -119,7 +119,7 @@ Public Class UsbSlotManagementView
 
         Dim content As New StackPanel()
         Dim titleBlock As New TextBlock() With {.Text = title}
-        Dim textBlock As New TextBlock() With {.Text = text, .Margin = New Thickness(0, 6, 0, 0), .TextWrapping = Windows.TextWrapping.Wrap, .MaxWidth = 380}
+        Dim textBlock As New TextBlock() With {.Text = text, .Margin = New Thickness(0, 6, 0, 0), .TextWrapping = TextWrapping.Wrap, .MaxWidth = 380}
         titleBlock.Style = TryCast(TryFindResource("TooltipTitle"), Style)
         textBlock.Style = TryCast(TryFindResource("TooltipText"), Style)
         content.Children.Add(titleBlock)

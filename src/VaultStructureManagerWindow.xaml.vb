@@ -158,16 +158,16 @@ Partial Public Class VaultStructureManagerWindow
         End If
     End Sub
 
-    Private Sub btnClose_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs)
         ' Setting DialogResult closes the dialog without filling ResultAreas or ResultCategories.
         DialogResult = False
     End Sub
 
-    Private Sub btnCancel_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs)
         DialogResult = False
     End Sub
 
-    Private Sub btnApply_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnApply_Click(sender As Object, e As RoutedEventArgs)
         ' The result lists are set only here. After Close or Cancel both stay Nothing.
         ResultAreas = BuildAreaResult()
         ResultCategories = BuildCategoryResult()
@@ -233,7 +233,7 @@ Partial Public Class VaultStructureManagerWindow
         RefreshCategoryAreaState()
     End Sub
 
-    Private Sub btnNewArea_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnNewArea_Click(sender As Object, e As RoutedEventArgs)
         ' While this flag is set, both SelectionChanged handlers return at once. Clearing the
         ' selection here therefore does not reload the editor, and the category panel is refreshed
         ' explicitly below.
@@ -250,7 +250,7 @@ Partial Public Class VaultStructureManagerWindow
         SetStatus("Neuen Bereich eingeben und mit Übernehmen anlegen.")
     End Sub
 
-    Private Sub btnSaveArea_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnSaveArea_Click(sender As Object, e As RoutedEventArgs)
         Dim areaName = If(txtAreaName.Text, String.Empty).Trim()
         If String.IsNullOrWhiteSpace(areaName) Then
             HeimdallDialogService.ShowWarning("Bereichsname fehlt", "Bitte gib einen Namen für den Bereich ein.", Nothing)
@@ -311,7 +311,7 @@ Partial Public Class VaultStructureManagerWindow
         Return Nothing
     End Function
 
-    Private Sub btnDeleteArea_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnDeleteArea_Click(sender As Object, e As RoutedEventArgs)
         Dim selectedArea = TryCast(lstAreas.SelectedItem, VaultAreaManagerItem)
         If selectedArea Is Nothing Then
             HeimdallDialogService.ShowWarning("Kein Bereich ausgewählt",
@@ -443,7 +443,7 @@ Partial Public Class VaultStructureManagerWindow
         LoadCategoryEditor(selectedCategory)
     End Sub
 
-    Private Sub btnNewCategory_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnNewCategory_Click(sender As Object, e As RoutedEventArgs)
         Dim selectedArea = TryCast(lstAreas.SelectedItem, VaultAreaManagerItem)
         If selectedArea Is Nothing Then
             HeimdallDialogService.ShowWarning("Bereich auswählen",
@@ -466,7 +466,7 @@ Partial Public Class VaultStructureManagerWindow
         SetStatus("Neue Kategorie für '" & selectedArea.Name & "' eingeben.")
     End Sub
 
-    Private Sub btnSaveCategory_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnSaveCategory_Click(sender As Object, e As RoutedEventArgs)
         Dim selectedArea = TryCast(lstAreas.SelectedItem, VaultAreaManagerItem)
         If selectedArea Is Nothing Then
             HeimdallDialogService.ShowWarning("Bereich auswählen",
@@ -535,7 +535,7 @@ Partial Public Class VaultStructureManagerWindow
         Return Nothing
     End Function
 
-    Private Sub btnDeleteCategory_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btnDeleteCategory_Click(sender As Object, e As RoutedEventArgs)
         Dim selectedCategory = TryCast(lstCategories.SelectedItem, VaultCategoryManagerItem)
         If selectedCategory Is Nothing Then
             HeimdallDialogService.ShowWarning("Keine Kategorie ausgewählt",

@@ -116,7 +116,7 @@ Public NotInheritable Class UpdateCheckService
             cleanedValue = cleanedValue.Substring(0, dashIndex)
         End If
 
-        Return Version.TryParse(cleanedValue, parsed)
+        Return System.Version.TryParse(cleanedValue, parsed)
     End Function
 
     Private Shared Function FormatVersion(value As Version) As String

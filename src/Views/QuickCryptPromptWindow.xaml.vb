@@ -93,7 +93,7 @@ Partial Public Class QuickCryptPromptWindow
     End Sub
 
 
-    Private Sub OkClick(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub OkClick(sender As Object, e As RoutedEventArgs)
         If _noticeMode Then Close() : Return
         If _passwordMode Then
             ' Whitespace-only input is rejected; any other password is returned unchanged.
@@ -111,7 +111,7 @@ Partial Public Class QuickCryptPromptWindow
         DialogResult = True
     End Sub
 
-    Private Sub CancelClick(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub CancelClick(sender As Object, e As RoutedEventArgs)
         ' Notices are modeless, so they close directly rather than through DialogResult.
         If _noticeMode Then Close() : Return
         DialogResult = False

@@ -1,0 +1,7 @@
+Namespace Core
+    Public Enum SessionEndReason
+        Logout
+        ProfileChange
+        Timeout
+    End Enum
+End Namespace

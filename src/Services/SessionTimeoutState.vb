@@ -1,0 +1,7 @@
+Namespace Services
+	Public Enum SessionTimeoutState
+		Normal
+		CriticalOperation
+		LogoutPending
+	End Enum
+End Namespace
