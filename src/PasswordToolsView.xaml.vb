@@ -9,7 +9,7 @@ Imports System.Windows.Input
 Imports Konscious.Security.Cryptography
 
 Public Class PasswordToolsView
-    Private Const ExpectedPassphraseWordlistSha256 As String = "444396C32534D111F37653DE2FC24CD8CFC3B1BA953FB34757D2830365CC2361"
+    Private Const ExpectedPassphraseWordlistSha256 As String = "3122BBD4243DA13DADA700BA2F55981D0C02CE7AC2B09063686FDCF65AB0CF1E"
 
     Private _passphraseWords As String() = Array.Empty(Of String)()
     Private _isPassphraseWordlistAvailable As Boolean

@@ -15,10 +15,10 @@ Namespace Helpers
         Private Const CommonPasswordsFileName As String = "heimdall-common-passwords-v1.txt"
         Private Const KeyboardPatternsFileName As String = "heimdall-keyboard-patterns-v1.txt"
 
-        Private Const GermanSha256 As String = "babf35f500f6a849623c2ccb77d08ca0822b0faa556cecfeab4e855c7228277b"
-        Private Const EnglishSha256 As String = "3d2d80608a191fb974510d4c0084f085bf42014ac9f509adea4ead6cf1601027"
-        Private Const CommonPasswordsSha256 As String = "ecf588f90299c180bf2b40fd7044f251b2e3e5250df95588c55f7dbec32c2e3b"
-        Private Const KeyboardPatternsSha256 As String = "9b66c7b19e86522934459c0e18a308583f4b89395ad2432a7a89e8b1d31eff6d"
+        Private Const GermanSha256 As String = "2056a185204a388d899fbf847c0eb700d4ce2570c1e1ec1bcb819418cbd6ee21"
+        Private Const EnglishSha256 As String = "1b9fd6c9aeefd80b6e9d308567b269398d498aae575fb999e37d8441c60dc3a3"
+        Private Const CommonPasswordsSha256 As String = "f83b49f90837094395786f571aacbe9636f094a38014f6854f415b3c1018f02f"
+        Private Const KeyboardPatternsSha256 As String = "934313a72416d89693dcd3d170bdc36d504f6147814d07dc4a4937bebd72924c"
 
         Private ReadOnly _commonPasswords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly _commonWords As New HashSet(Of String)(StringComparer.Ordinal)
