@@ -980,9 +980,11 @@ Partial Public Class ArchiveScannerView
                             ' PeekHeaderFromStream left the stream.
                             archiveStream.Position = entryStartPosition
                             Dim validation = HeimdallCrypto.ValidateStream(archiveStream, keyBytes, False, False)
-                            metadata = validation.Metadata
-                            statusText = BuildStatusFromValidation(validation.Status)
-                            messageText = validation.Message
+                            If validation IsNot Nothing Then
+                                metadata = validation.Metadata
+                                statusText = BuildStatusFromValidation(validation.Status)
+                                messageText = validation.Message
+                            End If
 
                             ' After a failed validation the stream can stand anywhere inside
                             ' the envelope. Skipping again from the entry start puts it at the

@@ -1232,7 +1232,7 @@ Partial Public Class EncryptView
         If CollectionSession Is Nothing OrElse CollectionSession.Items Is Nothing Then Return New List(Of CollectionItem)
 
         Return CollectionSession.Items _
-            .Where(Function(x) x IsNot Nothing AndAlso x.ItemType = CollectionItemType.FileItem AndAlso Not String.IsNullOrWhiteSpace(x.SourcePath)) _
+            .Where(Function(x) x IsNot Nothing AndAlso x.ItemType = CollectionItemType.File AndAlso Not String.IsNullOrWhiteSpace(x.SourcePath)) _
             .ToList()
     End Function
 
@@ -1779,7 +1779,7 @@ Partial Public Class EncryptView
                 Dim overwritePassCount As Integer = GetOverwritePassCount()
 
                 If archiveMode Then
-                    ' Archive mode takes only FileItem entries from a copied list. Folders are not
+                    ' Archive mode takes only File entries from a copied list. Folders are not
                     ' expanded, and later changes to the collection do not affect the running
                     ' loop.
                     Dim sourceItems = GetSourceItemsSnapshot()
@@ -1877,7 +1877,7 @@ Partial Public Class EncryptView
                                         ' In fast mode this key is the shared array that later
                                         ' entries still need, so it must not be wiped here. It is
                                         ' wiped once in the outer Finally.
-                                        If Not useLoginKey AndAlso Not useFastMode Then
+                                        If Not useFastMode Then
                                             HeimdallCrypto.SecureZero(entryWorkingKey)
                                         End If
                                     End Try
@@ -1995,7 +1995,7 @@ Partial Public Class EncryptView
                                 Finally
                                     ' Same rule as in archive mode: the shared fast-mode key is
                                     ' left for the outer Finally.
-                                    If Not useLoginKey AndAlso Not useFastMode Then
+                                    If Not useFastMode Then
                                         HeimdallCrypto.SecureZero(entryWorkingKey)
                                     End If
                                 End Try

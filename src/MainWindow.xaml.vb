@@ -229,6 +229,8 @@ Class MainWindow
                        .Owner = Me
                    }
                                               wizard.ShowDialog()
+                                              ' A profile created by the wizard must appear in the login list.
+                                              RefreshLoginDisplay()
                                           End Sub),
                                System.Windows.Threading.DispatcherPriority.ApplicationIdle)
     End Sub
@@ -921,6 +923,10 @@ Class MainWindow
 
             Case "settings-storage"
                 btnSettingsStorageSync_Click(btnSettingsStorageSync, fakeEventArgs)
+
+            ' The session lock and automatic logout settings live on the Heimdall settings page.
+            Case "settings-security"
+                btnSettingsHeimdall_Click(btnSettingsHeimdall, fakeEventArgs)
 
             Case "settings-password-manager"
                 btnSettingsPasswordManager_Click(btnSettingsPasswordManager, fakeEventArgs)

@@ -195,8 +195,8 @@ Partial Public Class MetadataInspectorView : Inherits UserControl
             _report = report
 
             txtAllCount.Text = report.Items.Count.ToString()
-            txtRelevantCount.Text = report.Items.Count(Function(x) x.Severity > 0).ToString()
-            txtCriticalCount.Text = report.Items.Count(Function(x) x.Severity = MetadataRiskLevel.Sensitive).ToString()
+            txtRelevantCount.Text = report.Items.AsEnumerable().Count(Function(x) x.Severity > 0).ToString()
+            txtCriticalCount.Text = report.Items.AsEnumerable().Count(Function(x) x.Severity = MetadataRiskLevel.Sensitive).ToString()
             ' Any description not starting with "Teilweise" is labelled "Nicht vollständig";
             ' no branch ever reports a complete check.
             txtCoverageLabel.Text = If(report.CoverageDescription.StartsWith("Teilweise", StringComparison.Ordinal),

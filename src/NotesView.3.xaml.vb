@@ -291,9 +291,9 @@ Partial Public Class NotesView
             cmbAreaFilter.Items.Clear()
             ' An empty area id stands for all areas, and GetSelectedAreaFilterId returns it for
             ' this option.
-            cmbAreaFilter.Items.Add(New NotesAreaFilterOption(String.Empty, "Alle"))
+            cmbAreaFilter.Items.Add(New UrlAreaFilterOption(String.Empty, "Alle"))
             For Each area In GetActiveAreas()
-                cmbAreaFilter.Items.Add(New NotesAreaFilterOption(area.Id, area.Name))
+                cmbAreaFilter.Items.Add(New UrlAreaFilterOption(area.Id, area.Name))
             Next
         Finally
             _isLoadingStructureControls = False
@@ -577,7 +577,7 @@ Partial Public Class NotesView
     End Function
 
     Private Function GetSelectedAreaFilterId() As String
-        Dim filterOption = TryCast(cmbAreaFilter.SelectedItem, NotesAreaFilterOption)
+        Dim filterOption = TryCast(cmbAreaFilter.SelectedItem, UrlAreaFilterOption)
         If filterOption IsNot Nothing Then
             Return filterOption.AreaId
         End If

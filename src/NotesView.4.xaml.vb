@@ -23,9 +23,9 @@ Partial Public Class NotesView
         _isLoadingStructureControls = True
 
         Try
-            Dim areaOption As NotesAreaFilterOption = Nothing
+            Dim areaOption As UrlAreaFilterOption = Nothing
             For Each item In cmbAreaFilter.Items
-                Dim filterOption = TryCast(item, NotesAreaFilterOption)
+                Dim filterOption = TryCast(item, UrlAreaFilterOption)
                 If filterOption IsNot Nothing AndAlso String.Equals(filterOption.AreaId, areaId, StringComparison.OrdinalIgnoreCase) Then
                     areaOption = filterOption
                     Exit For
@@ -33,7 +33,7 @@ Partial Public Class NotesView
             Next
 
             If areaOption Is Nothing AndAlso cmbAreaFilter.Items.Count > 0 Then
-                areaOption = TryCast(cmbAreaFilter.Items(0), NotesAreaFilterOption)
+                areaOption = TryCast(cmbAreaFilter.Items(0), UrlAreaFilterOption)
             End If
 
             cmbAreaFilter.SelectedItem = areaOption

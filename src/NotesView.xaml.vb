@@ -128,7 +128,7 @@ Partial Public Class NotesView
             cmbAreaFilter.Items.Clear()
             ' The "Alle" option with an empty id is always the first item and is selected after
             ' every rebuild.
-            cmbAreaFilter.Items.Add(New NotesAreaFilterOption(String.Empty, "Alle"))
+            cmbAreaFilter.Items.Add(New UrlAreaFilterOption(String.Empty, "Alle"))
             cmbAreaFilter.SelectedIndex = 0
         Finally
             _isLoadingStructureControls = False

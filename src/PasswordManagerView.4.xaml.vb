@@ -813,10 +813,10 @@ Partial Public Class PasswordManagerView
 
         cmbAreaFilter.Items.Clear()
         ' The empty id stands for no filter, matching the empty preferred filter id used above.
-        cmbAreaFilter.Items.Add(New AreaFilterOption(String.Empty, "Alle"))
+        cmbAreaFilter.Items.Add(New UrlAreaFilterOption(String.Empty, "Alle"))
 
         For Each area In GetActiveAreas()
-            cmbAreaFilter.Items.Add(New AreaFilterOption(area.Id, area.Name))
+            cmbAreaFilter.Items.Add(New UrlAreaFilterOption(area.Id, area.Name))
         Next
     End Sub
 

@@ -413,16 +413,16 @@ Partial Public Class PasswordManagerView
 
     Private Function GetSelectedAreaFilterId() As String
         If cmbAreaFilter Is Nothing Then Return String.Empty
-        Dim selectedOption As AreaFilterOption = TryCast(cmbAreaFilter.SelectedItem, AreaFilterOption)
+        Dim selectedOption As UrlAreaFilterOption = TryCast(cmbAreaFilter.SelectedItem, UrlAreaFilterOption)
         Return If(selectedOption Is Nothing, String.Empty, selectedOption.AreaId)
     End Function
 
     Private Sub SelectAreaFilter(areaId As String)
         If cmbAreaFilter Is Nothing Then Return
         Dim normalizedAreaId As String = (If(areaId, String.Empty)).Trim()
-        Dim selectedOption As AreaFilterOption = Nothing
+        Dim selectedOption As UrlAreaFilterOption = Nothing
         For Each item In cmbAreaFilter.Items
-            Dim filterOption As AreaFilterOption = TryCast(item, AreaFilterOption)
+            Dim filterOption As UrlAreaFilterOption = TryCast(item, UrlAreaFilterOption)
             If filterOption Is Nothing OrElse Not String.Equals(filterOption.AreaId, normalizedAreaId, StringComparison.OrdinalIgnoreCase) Then Continue For
             selectedOption = filterOption
             Exit For
@@ -431,7 +431,7 @@ Partial Public Class PasswordManagerView
         ' Falls back to the first option when no option has the id. With an empty list the
         ' selection becomes Nothing.
         If selectedOption Is Nothing AndAlso cmbAreaFilter.Items.Count > 0 Then
-            selectedOption = TryCast(cmbAreaFilter.Items(0), AreaFilterOption)
+            selectedOption = TryCast(cmbAreaFilter.Items(0), UrlAreaFilterOption)
         End If
 
         cmbAreaFilter.SelectedItem = selectedOption

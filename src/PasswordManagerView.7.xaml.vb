@@ -23,6 +23,29 @@ Partial Public Class PasswordManagerView
     Inherits System.Windows.Controls.UserControl
 
     ''' <summary>
+    ''' Routes to local-only or combined local and online cleanup, depending on the storage
+    ''' preference.
+    ''' </summary>
+    Private Async Function CleanupDeleteHistoryAsync() As Task
+        If Not _isReady OrElse _currentVault Is Nothing Then
+            SetStatus("Kein geladener Passworttresor für die Bereinigung vorhanden.")
+            Return
+        End If
+
+        If _tombstones.Count = 0 Then
+            HeimdallDialogService.ShowInformation("Löschhistorie bereinigen", "Die Löschhistorie ist bereits leer.", Nothing, 0)
+            Return
+        End If
+
+        If _preferences IsNot Nothing AndAlso _preferences.UseOnlineStorage Then
+            Await CleanupDeleteHistoryWithOnlineAsync()
+            Return
+        End If
+
+        Await CleanupDeleteHistoryLocalOnlyAsync()
+    End Function
+
+    ''' <summary>
     ''' Purges tombstones from the local vault file only, for vaults without online sync. The
     ''' vault reloads only on success, and each failure ends with a status message.
     ''' </summary>

@@ -64,63 +64,6 @@ Partial Public Class PasswordManagerView
     Private _lastKnownSyncVaultFilePath As String = String.Empty
     Private _lastKnownSyncOnlineFileName As String = String.Empty
 
-    Friend WithEvents txtSearch As TextBox
-    Friend WithEvents btnClearSearch As Button
-    Friend WithEvents btnSearchFilterHelp As Button
-    Friend WithEvents cmbAreaFilter As ComboBox
-    Friend WithEvents txtListStatus As TextBlock
-    Friend WithEvents btnNewEntry As Button
-    Friend WithEvents lstPasswordEntries As ListBox
-    Friend WithEvents btnStructureHelp As Button
-    Friend WithEvents cmbScope As ComboBox
-    Friend WithEvents btnManageAreas As Button
-    Friend WithEvents txtTitle As TextBox
-    Friend WithEvents txtUserName As TextBox
-    Friend WithEvents btnCopyUserName As Button
-    Friend WithEvents txtEmail As TextBox
-    Friend WithEvents btnCopyEmail As Button
-    Friend WithEvents cmbCategory As ComboBox
-    Friend WithEvents btnManageCategories As Button
-    Friend WithEvents txtUrl As TextBox
-    Friend WithEvents btnOpenUrl As Button
-    Friend WithEvents btnCopyUrl As Button
-    Friend WithEvents pwdPin As PasswordBox
-    Friend WithEvents txtPin As TextBox
-    Friend WithEvents btnTogglePin As Button
-    Friend WithEvents btnCopyPin As Button
-    Friend WithEvents btnPasswordHelp As Button
-    Friend WithEvents pwdPassword As PasswordBox
-    Friend WithEvents txtPassword As TextBox
-    Friend WithEvents btnTogglePassword As Button
-    Friend WithEvents btnGeneratePassword As Button
-    Friend WithEvents btnCopyPassword As Button
-    Friend WithEvents txtPasswordStrength As TextBlock
-    Friend WithEvents btnTwoFactorHelp As Button
-    Friend WithEvents pwdTotpSecret As PasswordBox
-    Friend WithEvents txtTotpSecret As TextBox
-    Friend WithEvents btnToggleTotp As Button
-    Friend WithEvents btnCopyTotp As Button
-    Friend WithEvents txtRecoveryCodes As TextBox
-    Friend WithEvents btnToggleRecoveryCodes As Button
-    Friend WithEvents btnCopyRecoveryCodes As Button
-    Friend WithEvents txtNotes As TextBox
-    Friend WithEvents bdStartZone As Border
-    Friend WithEvents bdStartZoneAccent As Border
-    Friend WithEvents txtStartZoneStatus As TextBlock
-    Friend WithEvents txtSaveState As TextBlock
-    Friend WithEvents btnVaultHelp As Button
-    Friend WithEvents btnSaveEntry As Button
-    Friend WithEvents btnManualOnlineSync As Button
-    Friend WithEvents btnCleanupDeleteHistory As Button
-    Friend WithEvents btnDuplicateEntry As Button
-    Friend WithEvents btnDeleteEntry As Button
-    Friend WithEvents btnClearEditor As Button
-    Friend WithEvents txtFooterStatus As TextBlock
-    Friend WithEvents txtFooterVaultId As TextBlock
-    Friend WithEvents txtFooterVersion As TextBlock
-    Friend WithEvents PasswordManagerHelpSlider As HelpSliderView
-    Friend WithEvents PasswordManagerPasswordGeneratorSlider As PasswordGeneratorSliderView
-
     ''' <summary>
     ''' True only after a vault has loaded fully for the current profile.
     ''' </summary>
@@ -253,7 +196,7 @@ Partial Public Class PasswordManagerView
             If cmbAreaFilter IsNot Nothing Then
                 cmbAreaFilter.Items.Clear()
                 ' The empty id means no area filter ("Alle"), and it is always the first item.
-                cmbAreaFilter.Items.Add(New AreaFilterOption(String.Empty, "Alle"))
+                cmbAreaFilter.Items.Add(New UrlAreaFilterOption(String.Empty, "Alle"))
                 cmbAreaFilter.SelectedIndex = 0
             End If
         Finally

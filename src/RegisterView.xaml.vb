@@ -444,15 +444,14 @@ Partial Public Class RegisterView
 
         Dim rootSecret As Byte() = Nothing
         Dim payload As ProfilePayload = Nothing
-        Dim profilePath As String = Nothing
+        Dim failureReason As String = Nothing
 
         Try
             rootSecret = SessionManager.GetRootSecretCopy()
             If rootSecret Is Nothing OrElse rootSecret.Length = 0 Then Return False
 
-            ' The logged path is the one the loader returned through its output parameter.
-            If Not ProfileFileService.LoadPayloadWithRootSecret(SessionManager.CurrentProfilePath, rootSecret, payload, profilePath) Then
-                AddLog("Aktives Profil konnte nicht zum Bearbeiten geladen werden: " & profilePath)
+            If Not ProfileFileService.LoadPayloadWithRootSecret(SessionManager.CurrentProfilePath, rootSecret, payload, failureReason) Then
+                AddLog("Aktives Profil konnte nicht zum Bearbeiten geladen werden: " & failureReason)
                 Return False
             End If
 

@@ -2302,26 +2302,5 @@ Partial Public Class RewrapView
             End Try
         End Try
     End Sub
-    Private Function FindVisualChild(Of T As DependencyObject)(parent As DependencyObject) As T
-        If parent Is Nothing Then Return Nothing
-
-        Dim childCount As Integer = VisualTreeHelper.GetChildrenCount(parent)
-
-        For i As Integer = 0 To childCount - 1
-            Dim child = VisualTreeHelper.GetChild(parent, i)
-
-            If TypeOf child Is T Then
-                Return DirectCast(child, T)
-            End If
-
-            Dim result = FindVisualChild(Of T)(child)
-
-            If result IsNot Nothing Then
-                Return result
-            End If
-        Next
-
-        Return Nothing
-    End Function
 
 End Class

@@ -310,9 +310,9 @@ Partial Public Class SettingsView
     End Function
 
     Private Sub SelectProtocol(protocol As String)
-        Dim selectedProtocol As String = If(protocol, "FTPS").Trim().ToUpperInvariant()
+        Dim selectedProtocol As String = If(protocol, "FTP").Trim().ToUpperInvariant()
         rbProtocolSftp.IsChecked = (selectedProtocol = "SFTP")
-        rbProtocolPlainFtp.IsChecked = (selectedProtocol = "FTP")
+        rbProtocolPlainFtp.IsChecked = (selectedProtocol = "FTP" OrElse selectedProtocol.Length = 0)
         rbProtocolFtps.IsChecked = Not rbProtocolSftp.IsChecked AndAlso Not rbProtocolPlainFtp.IsChecked
         UpdateProtocolUi()
     End Sub
@@ -652,8 +652,8 @@ Partial Public Class SettingsView
     Private Function NormalizeHost(value As String) As String
         Dim cleanedHost As String = (If(value, String.Empty)).Trim()
         cleanedHost = cleanedHost.Replace("ftps://", "", StringComparison.OrdinalIgnoreCase)
-        cleanedHost = cleanedHost.Replace("ftp://", "", StringComparison.OrdinalIgnoreCase)
         cleanedHost = cleanedHost.Replace("sftp://", "", StringComparison.OrdinalIgnoreCase)
+        cleanedHost = cleanedHost.Replace("ftp://", "", StringComparison.OrdinalIgnoreCase)
         Return cleanedHost.Trim("/"c)
     End Function
 
@@ -835,7 +835,7 @@ Partial Public Class SettingsView
             Return
         End If
 
-        Security.Cryptography.CryptographicOperations.ZeroMemory(buffer)
+        System.Security.Cryptography.CryptographicOperations.ZeroMemory(buffer)
     End Sub
 
     Private Async Sub TestOnlineConnection_Click(sender As Object, e As RoutedEventArgs)

@@ -12,8 +12,6 @@ Imports WPFLernenUI.Heimdall.Services
 Partial Public Class UrlView
     Inherits System.Windows.Controls.UserControl
 
-    Private _contentLoaded As Boolean
-
 #Region "URL Vault Online Sync Button"
 
     Private Async Sub btnManualOnlineSync_Click(sender As Object, e As RoutedEventArgs) Handles btnManualOnlineSync.Click

@@ -44,38 +44,6 @@ Partial Public Class UrlView
     Private _lastKnownSyncVaultFilePath As String = String.Empty
     Private _lastKnownSyncOnlineFileName As String = String.Empty
 
-    Friend WithEvents txtUrlFilePath As TextBlock
-    Friend WithEvents txtSearch As TextBox
-    Friend WithEvents btnClearSearch As Button
-    Friend WithEvents btnSearchFilterHelp As Button
-    Friend WithEvents cmbAreaFilter As ComboBox
-    Friend WithEvents txtListStatus As TextBlock
-    Friend WithEvents btnNewEntry As Button
-    Friend WithEvents lstUrls As ListBox
-    Friend WithEvents btnManualOnlineSync As Button
-    Friend WithEvents btnCleanupDeleteHistory As Button
-    Friend WithEvents btnVaultHelp As Button
-    Friend WithEvents btnEditorHelp As Button
-    Friend WithEvents txtTitle As TextBox
-    Friend WithEvents txtUrl As TextBox
-    Friend WithEvents btnOpenPrivateBrowser As Button
-    Friend WithEvents btnPrivateBrowserHelp As Button
-    Friend WithEvents btnStructureHelp As Button
-    Friend WithEvents cmbScope As ComboBox
-    Friend WithEvents cmbCategory As ComboBox
-    Friend WithEvents btnManageStructure As Button
-    Friend WithEvents txtNote As TextBox
-    Friend WithEvents txtCreated As TextBlock
-    Friend WithEvents txtUpdated As TextBlock
-    Friend WithEvents btnSaveEntry As Button
-    Friend WithEvents btnDuplicateEntry As Button
-    Friend WithEvents btnDeleteEntry As Button
-    Friend WithEvents btnClearEditor As Button
-    Friend WithEvents btnNewEntryRight As Button
-    Friend WithEvents txtStatus As TextBlock
-    Friend WithEvents txtFooterVersion As TextBlock
-    Friend WithEvents UrlHelpSlider As Help.HelpSliderView
-
     Public ReadOnly Property IsReady As Boolean
         Get
             Return _isReady

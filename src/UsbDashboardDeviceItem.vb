@@ -94,6 +94,7 @@ Public Class UsbDashboardDeviceItem
         HardwareBindingFailed = probe.HardwareBindingFailed
         HasSecurityWarning = probe.HardwareSecurityWarning
         IsLinkedToProfile = probe.IsLinkedToProfile
+        IsKeyFileValid = probe.IsKeyFileValid
         OverallVisualState = DetermineOverallVisualState(probe.CanLogin,
                                                          probe.IsKeyFileValid,
                                                          probe.IsLinkedToProfile,

@@ -3,6 +3,7 @@
 set -uo pipefail
 cd "$(dirname "$0")/.."
 rm -rf /tmp/heimdall-tests && mkdir -p /tmp/heimdall-tests/home
+bash tests/servers.sh
 log=$(mktemp)
 dotnet test tests/Heimdall.Tests.vbproj 2>&1 | tee "$log"
 status=${PIPESTATUS[0]}

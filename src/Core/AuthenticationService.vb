@@ -1273,7 +1273,7 @@ Namespace Core
         End Sub
 
 
-        Private Shared Function LoadDeviceKeyFile(deviceKeyFilePath As String) _
+        Friend Shared Function LoadDeviceKeyFile(deviceKeyFilePath As String) _
             As HeimdallDeviceKeyFile
             Return JsonSerializer.Deserialize(
         Of HeimdallDeviceKeyFile)(
@@ -1752,7 +1752,7 @@ Namespace Core
             Return True
         End Function
 
-        Private Shared Function BuildDeviceLoginSlotKdfInput(
+        Friend Shared Function BuildDeviceLoginSlotKdfInput(
         deviceSecret As Byte(),
         deviceIdentityBytes As Byte()
     ) As Byte()
@@ -1839,7 +1839,7 @@ Namespace Core
     )
 
         End Function
-        Private Shared Function BuildUsbSlotKdfInput(
+        Friend Shared Function BuildUsbSlotKdfInput(
         usbSecret As Byte(),
         usbHardwareIdentityBytes As Byte()
     ) As Byte()
@@ -1919,7 +1919,7 @@ Namespace Core
 
         End Function
 
-        Private Shared Function DecryptPayload(
+        Friend Shared Function DecryptPayload(
             envelope As ProfileFileEnvelope,
             rootSecret As Byte()
             ) As Byte()
@@ -1987,14 +1987,14 @@ Namespace Core
 
         End Function
 
-        Private Shared Function BuildPayloadAad(profileId As String) As Byte()
+        Friend Shared Function BuildPayloadAad(profileId As String) As Byte()
             ' The payload AAD ties the ciphertext to the envelope's profile id. A payload moved
             ' under another profile id fails authentication. This string must match the one used
             ' when the payload was encrypted.
             Return Encoding.UTF8.GetBytes($"HEIMDALL_PROFILE_PAYLOAD_V2|{profileId}")
         End Function
 
-        Private Shared Function BuildSlotAad(profileId As String,
+        Friend Shared Function BuildSlotAad(profileId As String,
                                      slotId As String,
                                      slotType As String
                                      ) As Byte()
@@ -2011,7 +2011,7 @@ Namespace Core
         ''' Only version, name and creation time go into the UserProfile. The default file password
         ''' reaches the session separately.
         ''' </summary>
-        Private Shared Function ConvertPayloadToUserProfile(
+        Friend Shared Function ConvertPayloadToUserProfile(
             payload As ProfilePayload
             ) As UserProfile
 
@@ -2030,7 +2030,7 @@ Namespace Core
         ''' A new options object is created on each call. Property names are matched
         ''' case-insensitively, so key files and payloads may use any casing.
         ''' </summary>
-        Private Shared Function CreateJsonOptions() As JsonSerializerOptions
+        Friend Shared Function CreateJsonOptions() As JsonSerializerOptions
             Return New JsonSerializerOptions With {
                 .WriteIndented = True,
                 .PropertyNameCaseInsensitive = True

@@ -122,6 +122,19 @@ Partial Public NotInheritable Class QuickCryptTextTarget
         _ownsCopy = False
     End Sub
 
+    ''' <summary>
+    ''' Stops the flow once the session is no longer the captured one, or the source window or its
+    ''' focused control has changed, so no keystroke or paste reaches another target.
+    ''' </summary>
+    Private Sub EnsureCurrent(stamp As QuickCryptSessionStamp)
+        If stamp Is Nothing OrElse Not stamp.IsCurrent() Then
+            Throw New InvalidOperationException("Die Sitzung wurde beendet oder gewechselt. Der Vorgang wurde abgebrochen.")
+        End If
+        If QuickCryptNative.GetForegroundWindow() <> Foreground OrElse QuickCryptNative.FocusWindow(Foreground) <> _focusedWindow Then
+            Throw New InvalidOperationException("Das Zielfenster oder Eingabefeld wurde gewechselt. Der Vorgang wurde abgebrochen.")
+        End If
+    End Sub
+
     Private Function ReadSelectionHint() As String
         Return "Kein Text ausgewählt." & Environment.NewLine &
                "Bitte markieren Sie den verschlüsselten Text und drücken Sie erneut " & _readHotkeyText & "."

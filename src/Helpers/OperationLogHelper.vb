@@ -46,6 +46,7 @@ Public NotInheritable Class OperationLogHelper
         ' Null or blank values print as "-", so every entry always has the same set of lines.
         lines.Add($"Ausgabe: {SafeText(outputPath)}")
         lines.Add($"Größe: {SafeText(sizeText)}")
+        lines.Add($"KDF-Schlüssel: {SafeText(kdfText)}")
         lines.Add($"Status: {SafeText(statusText)}")
 
         Return lines

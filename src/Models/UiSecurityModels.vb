@@ -12,8 +12,8 @@ Public Class QuickCryptSnapshot
         If Data IsNot Nothing Then
             If Data.Keys IsNot Nothing Then
                 For Each key As QuickCryptKeyPayload In Data.Keys
-                    ' The Span wraps the array itself, so zeroing clears the stored key bytes.
-                    If key.KeyBytes IsNot Nothing Then Security.Cryptography.CryptographicOperations.ZeroMemory(CType(key.KeyBytes, Span(Of Byte)))
+                    ' ZeroMemory clears the array itself, so the stored key bytes are zeroed.
+                    If key.KeyBytes IsNot Nothing Then Security.Cryptography.CryptographicOperations.ZeroMemory(key.KeyBytes)
                 Next
             End If
             ' Dropping Data makes a second Dispose a no-op.

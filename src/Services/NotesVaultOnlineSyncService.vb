@@ -2238,7 +2238,7 @@ ByRef failureReason As String) As Boolean
         Try
             target.GetType().InvokeMember(
                 methodName,
-                Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public,
+                Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)
@@ -2252,7 +2252,7 @@ ByRef failureReason As String) As Boolean
         Try
             Return target.GetType().InvokeMember(
                 methodName,
-                Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public,
+                Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)

@@ -807,7 +807,7 @@ Public NotInheritable Class PasswordVaultFileService
 
         ' MaxDepth 16 rejects deeply nested JSON. Property names must match exactly, since
         ' case-insensitive matching is off.
-        Dim vault = JsonSerializer.Deserialize(Of PasswordVaultPayload)(New ReadOnlySpan(Of Byte)(payloadPlain), CreateJsonOptions())
+        Dim vault = JsonSerializer.Deserialize(Of PasswordVaultPayload)(payloadPlain, CreateJsonOptions())
         If vault Is Nothing Then
             Throw New InvalidDataException("Der Passwortmanager-Payload konnte nicht gelesen werden.")
         End If

@@ -3260,7 +3260,7 @@ Namespace Services
             Try
                 target.GetType().InvokeMember(
                 methodName,
-                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod,
+                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)
@@ -3277,7 +3277,7 @@ Namespace Services
             Try
                 Return target.GetType().InvokeMember(
                 methodName,
-                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod,
+                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)

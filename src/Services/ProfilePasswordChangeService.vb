@@ -1685,7 +1685,7 @@ Namespace Services
             If left Is Nothing OrElse right Is Nothing Then Return False
             If left.Length <> right.Length Then Return False
             If left.Length = 0 Then Return True
-            Return CryptographicOperations.FixedTimeEquals(CType(left, ReadOnlySpan(Of Byte)), CType(right, ReadOnlySpan(Of Byte)))
+            Return CryptographicOperations.FixedTimeEquals(left, right)
         End Function
         Public Shared Function CommitPreparedPasswordChange(prepared As ProfilePasswordChangePrepareResult,
                                                             newPasswordBytes As Byte()) As ProfilePasswordChangeCommitResult
@@ -3004,7 +3004,7 @@ Namespace Services
 
         Private Shared Sub SecureZeroSafe(buffer As Byte())
             If buffer Is Nothing Then Return
-            CryptographicOperations.ZeroMemory(CType(buffer, Span(Of Byte)))
+            CryptographicOperations.ZeroMemory(buffer)
         End Sub
 
         ''' <summary>

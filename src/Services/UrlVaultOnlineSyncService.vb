@@ -2008,7 +2008,7 @@ Public NotInheritable Class UrlVaultOnlineSyncService
         Try
             target.GetType().InvokeMember(
                 methodName,
-                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod,
+                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)
@@ -2021,7 +2021,7 @@ Public NotInheritable Class UrlVaultOnlineSyncService
         Try
             Return target.GetType().InvokeMember(
                 methodName,
-                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod,
+                BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod Or BindingFlags.OptionalParamBinding,
                 Nothing,
                 target,
                 args)

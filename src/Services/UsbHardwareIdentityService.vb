@@ -18,8 +18,8 @@ Namespace Services
             Dim text = GetUsbHardwareIdentityText(usbRootPath)
 
             ' SHA-256 over the UTF-8 text always yields 32 bytes.
-            Using sha256 = SHA256.Create()
-                Return sha256.ComputeHash(Encoding.UTF8.GetBytes(text))
+            Using hasher = SHA256.Create()
+                Return hasher.ComputeHash(Encoding.UTF8.GetBytes(text))
             End Using
         End Function
 
@@ -114,8 +114,8 @@ Namespace Services
         Public Shared Function GetComputerHardwareIdentityBytes() As Byte()
             Dim text = GetComputerHardwareIdentityText()
 
-            Using sha256 = SHA256.Create()
-                Return sha256.ComputeHash(Encoding.UTF8.GetBytes(text))
+            Using hasher = SHA256.Create()
+                Return hasher.ComputeHash(Encoding.UTF8.GetBytes(text))
             End Using
         End Function
 

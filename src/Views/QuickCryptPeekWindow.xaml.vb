@@ -37,6 +37,15 @@ Partial Public Class QuickCryptPeekWindow
         MyBase.OnClosing(e)
     End Sub
 
+    ''' <summary>
+    ''' Handler of the Closed event: drops the session subscription and, when this window held the
+    ''' focus, hands it back to the source window.
+    ''' </summary>
+    Private Overloads Sub OnClosed(sender As Object, e As EventArgs)
+        RemoveHandler SessionManager.SessionEnding, AddressOf SessionEnded
+        If _returnFocusOnClose AndAlso _sourceWindow <> IntPtr.Zero Then QuickCryptNative.SetForegroundWindow(_sourceWindow)
+    End Sub
+
     Private Sub DragHeader(sender As Object, e As MouseButtonEventArgs)
         ' DragMove needs the left button held. Double clicks are ignored.
         If e.LeftButton = MouseButtonState.Pressed AndAlso e.ClickCount = 1 Then

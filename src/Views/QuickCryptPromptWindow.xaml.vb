@@ -93,6 +93,15 @@ Partial Public Class QuickCryptPromptWindow
     End Sub
 
 
+    ''' <summary>
+    ''' Handler of the Closed event: drops the session subscription and, when this window held the
+    ''' focus, hands it back to the source window.
+    ''' </summary>
+    Private Overloads Sub OnClosed(sender As Object, e As EventArgs)
+        RemoveHandler SessionManager.SessionEnding, AddressOf SessionEnded
+        If _returnFocusOnClose AndAlso _sourceWindow <> IntPtr.Zero Then QuickCryptNative.SetForegroundWindow(_sourceWindow)
+    End Sub
+
     Private Sub OkClick(sender As Object, e As RoutedEventArgs)
         If _noticeMode Then Close() : Return
         If _passwordMode Then

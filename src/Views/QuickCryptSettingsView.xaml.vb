@@ -180,6 +180,8 @@ Partial Public Class QuickCryptSettingsView
                 If hotkeyService IsNot Nothing Then hotkeyService.Reload()
                 Throw
             End Try
+            ' With quick access switched off, Reload drops the registered hotkeys.
+            If Not settings.HotkeyEnabled AndAlso hotkeyService IsNot Nothing Then hotkeyService.Reload()
             Status.Text = "Einstellungen gespeichert. " & (If(hotkeyService Is Nothing, "", hotkeyService.StatusText))
         Catch ex As Exception
             Status.Text = ex.Message

@@ -57,6 +57,9 @@ Public Module HeimdallCrypto
     Public Enum KeySourceMode As Byte
         RawKey = 0
         DirectPasswordArgon2id = 1
+        ' The 32-byte session root secret used directly as the key: stored as RawKey.
+        LoginKey = RawKey
+        LoginDerivedKey = RawKey
     End Enum
 
     ''' <summary>

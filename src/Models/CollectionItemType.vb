@@ -1,0 +1,8 @@
+Namespace Models
+
+    Public Enum CollectionItemType
+        File
+        Folder
+    End Enum
+
+End Namespace

@@ -1,0 +1,10 @@
+Namespace Models
+
+Public Class NotesSettingsPayload
+    Public Property VaultId As String = String.Empty
+    Public Property LocalFileName As String = String.Empty
+    Public Property LocalFilePath As String = String.Empty
+    Public Property OnlineFileName As String = String.Empty
+End Class
+
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Services
+    Public Enum ProfilePasswordChangeCheckState
+        NotRequired
+        Ready
+        Failed
+    End Enum
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Services
+    Public Enum ProfilePasswordChangeRecoveryMode
+        None
+        Rollback
+        CleanupOnly
+    End Enum
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Services
+    Public Enum ProfilePasswordChangeVaultKind
+        PasswordManager
+        Notes
+        Urls
+    End Enum
+End Namespace
