@@ -7,8 +7,9 @@ Imports WPFLernenUI.Heimdall.Services
 Imports Xunit
 
 ''' <summary>
-''' Profiles, logins and keys through the calls the views make. All tests share the one process
-''' session (SessionManager), so they stay in this class and run one after the other.
+''' Profiles, logins and keys through the calls the views make. SessionManager holds one session
+''' for the whole process: these tests stay in this class (its own xunit collection, which other
+''' classes that log in join) and run one after the other.
 ''' </summary>
 Public Class ProfileTests
 
@@ -288,6 +289,48 @@ Public Class ProfileTests
         Assert.False(AuthenticationService.LoginWithPassword(path, Password))
         Assert.True(AuthenticationService.LoginWithPassword(path, newPassword))
         AuthenticationService.Logout()
+    End Sub
+
+    <Fact>
+    Public Sub InterruptedPasswordChangeIsRolledBackAtTheNextLogin()
+        Dim storage = NewFolder()
+        Dim name = "Abbruch " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim failureReason As String = Nothing
+        Assert.True(FirstRunSetupService.TryCreate(name, Password, storage, "Tresor", failureReason), failureReason)
+        Dim path = IO.Path.Combine(HeimdallPaths.ProfilesDirectory, name & ".hpf")
+        Assert.True(AuthenticationService.LoginWithPassword(path, Password))
+        Dim newPassword = Encoding.UTF8.GetBytes("Neues-Profilpasswort-43")
+        Dim prepared = ProfilePasswordChangeService.PreparePasswordChange(newPassword)
+        Assert.True(prepared.Success, prepared.Message)
+
+        ' The commit's moves, stopped before the cleanup marker: the password vault and the profile
+        ' are switched to the new password, their old files wait under the rename names.
+        Dim vault = prepared.VaultCandidates(0)
+        File.Move(vault.SourceLocalFilePath, vault.LocalRenameFilePath)
+        File.Move(vault.LocalCandidateFilePath, vault.SourceLocalFilePath)
+        File.Move(path, prepared.ProfileRenameFilePath)
+        File.Move(prepared.ProfileCandidateFilePath, path)
+        AuthenticationService.Logout()
+
+        ' The next login, as LoginWithPassword runs it (without its dialogs).
+        Dim recovery As ProfilePasswordChangeRecoveryInfo = Nothing
+        Assert.True(ProfilePasswordChangeService.TryDetectLoginRecovery(path, recovery, failureReason), failureReason)
+        Assert.Equal(ProfilePasswordChangeRecoveryMode.Rollback, recovery.Mode)
+        Assert.True(ProfilePasswordChangeService.PrepareProfileRecoveryBeforeLogin(recovery, failureReason), failureReason)
+        Dim root As Byte() = Nothing
+        Dim filePassword As Byte() = Nothing
+        Assert.Null(ProfileFileService.LoadProfile(path, newPassword, root, filePassword))
+        Dim profile = ProfileFileService.LoadProfile(path, Encoding.UTF8.GetBytes(Password), root, filePassword)
+        SessionManager.SetSession(profile, root, path, filePassword)
+        Dim cleanupPending As Boolean
+        Assert.True(ProfilePasswordChangeService.CompleteLoginRecovery(recovery, cleanupPending, failureReason), failureReason)
+        AuthenticationService.Logout()
+
+        Dim payload As PasswordVaultPayload = Nothing
+        Assert.True(PasswordVaultFileService.LoadVaultWithPassword(vault.SourceLocalFilePath, Encoding.UTF8.GetBytes(Password), payload, failureReason), failureReason)
+        Assert.False(cleanupPending)
+        Assert.Empty(Directory.GetFiles(HeimdallPaths.ProfilesDirectory, "*" & prepared.TransactionId & "*"))
+        Assert.Empty(Directory.GetFiles(storage, "*" & prepared.TransactionId & "*"))
     End Sub
 
 End Class

@@ -247,7 +247,7 @@ Public NotInheritable Class QuickCryptHotkeyService
         If Not data.Settings.ShowKeySelection Then Throw New InvalidOperationException("Bitte in den QuickCrypt-Einstellungen einen Standard-QuickKey wählen oder die QuickKey-Abfrage einschalten.")
         Dim items = data.Keys.Select(Function(k) New QuickCryptKeyInfo With {.KeyId = k.KeyId, .DisplayName = k.DisplayName}).ToList()
         Dim prompt As New QuickCryptPromptWindow(False, items, preferredId, point)
-        If prompt.ShowDialog() <> True Then Return Nothing
+        If Not prompt.ShowDialog().GetValueOrDefault() Then Return Nothing
         Return data.Keys.FirstOrDefault(Function(k) k.KeyId = prompt.KeyIdResult)
     End Function
 
@@ -260,7 +260,7 @@ Public NotInheritable Class QuickCryptHotkeyService
         Dim password As String = Nothing
         If QuickCryptCryptoService.RequiresPassword(packet, data) Then
             Dim prompt As New QuickCryptPromptWindow(True, Nothing, Nothing, point)
-            If prompt.ShowDialog() <> True Then Return Nothing
+            If Not prompt.ShowDialog().GetValueOrDefault() Then Return Nothing
             password = prompt.PasswordResult
             prompt.PasswordResult = Nothing
         End If
