@@ -8,9 +8,10 @@ Imports Xunit
 
 ''' <summary>
 ''' Profiles, logins and keys through the calls the views make. SessionManager holds one session
-''' for the whole process: these tests stay in this class (its own xunit collection, which other
-''' classes that log in join) and run one after the other.
+''' for the whole process: every test class that logs in joins the collection "Session", so these
+''' tests run one after the other.
 ''' </summary>
+<Collection("Session")>
 Public Class ProfileTests
 
     Private Const Password As String = "Korrekt-Pferd-Batterie-7"

@@ -7,9 +7,8 @@ Imports WPFLernenUI.Heimdall.Models
 Imports WPFLernenUI.Heimdall.Services
 Imports Xunit
 
-' SessionManager holds one session for the whole process: these tests log in, so they join the
-' collection of ProfileTests (xunit's default name for it) and never run beside its logins.
-<Collection("Test collection for Heimdall.Tests.ProfileTests")>
+' SessionManager holds one session for the whole process: tests that log in share one collection.
+<Collection("Session")>
 Public Class QuickCryptTests
 
     ' QuickCrypt accepts only its own Argon2id levels; the smallest is 256 MiB with 4 passes,

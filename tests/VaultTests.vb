@@ -374,4 +374,48 @@ Public Class VaultTests
 
 #End Region
 
+#Region "Profile settings"
+
+    ''' <summary>
+    ''' As SettingsView and the vault settings views store them, and as the password manager reads
+    ''' them back for its sync: storage, file names and preferences live in the profile.
+    ''' </summary>
+    <Fact>
+    Public Async Function SettingsStoredInTheProfileDriveTheSync() As Task
+        Dim folder = NewFolder()
+        Dim profilePath = IO.Path.Combine(folder, "profil.hdp")
+        Dim profilePassword = Encoding.UTF8.GetBytes("Profilpasswort-für-Tresore")
+        Dim vaultId = Guid.NewGuid().ToString("D")
+        ProfileFileService.CreateNewProfileFileWithVaultSettings("Tresorprofil", Nothing, profilePassword, profilePath, folder, "Tresor", vaultId, Guid.NewGuid().ToString("D"), Guid.NewGuid().ToString("D"))
+        Dim rootSecret As Byte() = Nothing
+        Dim defaultFilePassword As Byte() = Nothing
+        Assert.NotNull(ProfileFileService.LoadProfile(profilePath, profilePassword, rootSecret, defaultFilePassword))
+
+        Dim payload As ProfilePayload = Nothing
+        Dim reason As String = Nothing
+        Assert.True(ProfileFileService.LoadPayloadWithRootSecret(profilePath, rootSecret, payload, reason), reason)
+        payload.Storage = Storage("FTPS")
+        payload.Storage.LocalStoragePath = folder
+        payload.PasswordManager.OnlineFileName = "profil-tresor.hpv"
+        payload.PasswordManagerPreferences.UseOnlineStorage = True
+        payload.PasswordManagerPreferences.ClipboardEraseSeconds = 45
+        Assert.True(ProfileFileService.SavePayloadWithRootSecret(profilePath, rootSecret, payload, reason), reason)
+
+        Dim stored As ProfilePayload = Nothing
+        Assert.True(ProfileFileService.LoadPayloadWithRootSecret(profilePath, rootSecret, stored, reason), reason)
+        Assert.True(stored.PasswordManagerPreferences.UseOnlineStorage)
+        Assert.Equal(45, stored.PasswordManagerPreferences.ClipboardEraseSeconds)
+        Assert.Equal(vaultId, stored.PasswordManager.VaultId)
+        Dim vaultPath = IO.Path.Combine(stored.Storage.LocalStoragePath, stored.PasswordManager.LocalFileName)
+        Dim vault As PasswordVaultPayload = Nothing
+        Assert.True(PasswordVaultFileService.CreateNewVaultFile(vaultPath, stored.PasswordManager.VaultId, defaultFilePassword, vault, reason), reason)
+        Assert.Equal(vaultId, vault.VaultId)
+
+        Dim result = Await PasswordVaultOnlineSyncService.SyncOnlineVaultAsync(stored.Storage, stored.PasswordManager.OnlineFileName, vaultPath, defaultFilePassword)
+
+        Assert.True(result.Success AndAlso result.Created, result.Message)
+    End Function
+
+#End Region
+
 End Class

@@ -2,7 +2,7 @@
 # Builds the program and the tests and runs every test. Prints the closing line "N passed, N failed".
 set -uo pipefail
 cd "$(dirname "$0")/.."
-rm -rf /tmp/heimdall-tests && mkdir -p /tmp/heimdall-tests/home
+rm -rf /tmp/heimdall-tests && mkdir -p /tmp/heimdall-tests/home/.local/share /tmp/heimdall-tests/home/.config
 bash tests/servers.sh
 log=$(mktemp)
 dotnet test tests/Heimdall.Tests.vbproj 2>&1 | tee "$log"
