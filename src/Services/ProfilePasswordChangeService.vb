@@ -2598,7 +2598,7 @@ Namespace Services
         ''' </summary>
         Private Shared Sub InvokeObject(target As Object, methodName As String, ParamArray args As Object())
             Try
-                target.GetType().InvokeMember(methodName, BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing, target, args)
+                target.GetType().InvokeMember(methodName, BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.OptionalParamBinding, Nothing, target, args)
             Catch ex As TargetInvocationException When ex.InnerException IsNot Nothing
                 Throw ex.InnerException
             End Try
@@ -2606,7 +2606,7 @@ Namespace Services
 
         Private Shared Function InvokeFunction(target As Object, methodName As String, ParamArray args As Object()) As Object
             Try
-                Return target.GetType().InvokeMember(methodName, BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance, Nothing, target, args)
+                Return target.GetType().InvokeMember(methodName, BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.OptionalParamBinding, Nothing, target, args)
             Catch ex As TargetInvocationException When ex.InnerException IsNot Nothing
                 Throw ex.InnerException
             End Try
