@@ -164,7 +164,7 @@ Public Class NotesEntry
     ''' The caller gets its own array. An empty content comes back as a shared zero-length array.
     ''' </summary>
     Public Function GetContentBytesCopy() As Byte()
-        Return CloneBytes(_contentUtf8)
+        Return UrlEntry.CloneBytes(_contentUtf8)
     End Function
 
     Public Function GetContentText() As String
@@ -179,14 +179,14 @@ Public Class NotesEntry
 
     Public Sub SetContentText(value As String)
         Dim utf8Bytes() As Byte = Encoding.UTF8.GetBytes(If(value, String.Empty))
-        ReplaceSensitiveBytes(_contentUtf8, utf8Bytes)
+        UrlEntry.ReplaceSensitiveBytes(_contentUtf8, utf8Bytes)
         OnPropertyChanged(NameOf(Preview))
         ' The stored content is a clone, so this temporary encoding can be wiped at once.
         CryptographicOperations.ZeroMemory(utf8Bytes)
     End Sub
 
     Public Sub SetContentBytes(value() As Byte)
-        ReplaceSensitiveBytes(_contentUtf8, value)
+        UrlEntry.ReplaceSensitiveBytes(_contentUtf8, value)
         OnPropertyChanged(NameOf(Preview))
     End Sub
 
@@ -243,31 +243,6 @@ Public Class NotesEntry
         field = value
         OnPropertyChanged(propertyName)
         Return True
-    End Function
-
-    ''' <summary>
-    ''' Wipes the old buffer before dropping it and stores a private clone, so the caller's
-    ''' array is never kept. The value must not be the target array itself, because it would be
-    ''' zeroed before it is copied.
-    ''' </summary>
-    Private Shared Sub ReplaceSensitiveBytes(ByRef target() As Byte, value() As Byte)
-        If target IsNot Nothing Then
-            CryptographicOperations.ZeroMemory(target)
-        End If
-
-        target = CloneBytes(value)
-    End Sub
-
-    Private Shared Function CloneBytes(value() As Byte) As Byte()
-        If value Is Nothing OrElse value.Length = 0 Then
-            Return Array.Empty(Of Byte)()
-        End If
-
-        ' The upper bound is Length - 1, so a 5-byte content gives clone(4), which holds 5
-        ' elements.
-        Dim clone(value.Length - 1) As Byte
-        Buffer.BlockCopy(value, 0, clone, 0, value.Length)
-        Return clone
     End Function
 
 End Class

@@ -148,35 +148,35 @@ Public Class PasswordManagerEntry
     ''' old buffer and keeps a private clone of the value.
     ''' </summary>
     Public Function GetPasswordBytesCopy() As Byte()
-        Return CloneBytes(_passwordUtf8)
+        Return UrlEntry.CloneBytes(_passwordUtf8)
     End Function
 
     Public Sub SetPasswordBytes(value() As Byte)
-        ReplaceSensitiveBytes(_passwordUtf8, value)
+        UrlEntry.ReplaceSensitiveBytes(_passwordUtf8, value)
     End Sub
 
     Public Function GetPinBytesCopy() As Byte()
-        Return CloneBytes(_pinUtf8)
+        Return UrlEntry.CloneBytes(_pinUtf8)
     End Function
 
     Public Sub SetPinBytes(value() As Byte)
-        ReplaceSensitiveBytes(_pinUtf8, value)
+        UrlEntry.ReplaceSensitiveBytes(_pinUtf8, value)
     End Sub
 
     Public Function GetTotpSecretBytesCopy() As Byte()
-        Return CloneBytes(_totpSecretUtf8)
+        Return UrlEntry.CloneBytes(_totpSecretUtf8)
     End Function
 
     Public Sub SetTotpSecretBytes(value() As Byte)
-        ReplaceSensitiveBytes(_totpSecretUtf8, value)
+        UrlEntry.ReplaceSensitiveBytes(_totpSecretUtf8, value)
     End Sub
 
     Public Function GetRecoveryCodesBytesCopy() As Byte()
-        Return CloneBytes(_recoveryCodesUtf8)
+        Return UrlEntry.CloneBytes(_recoveryCodesUtf8)
     End Function
 
     Public Sub SetRecoveryCodesBytes(value() As Byte)
-        ReplaceSensitiveBytes(_recoveryCodesUtf8, value)
+        UrlEntry.ReplaceSensitiveBytes(_recoveryCodesUtf8, value)
     End Sub
 
     Public Sub ClearAllData()
@@ -242,24 +242,6 @@ Public Class PasswordManagerEntry
         field = value
         OnPropertyChanged(propertyName)
         Return True
-    End Function
-
-    Private Shared Sub ReplaceSensitiveBytes(ByRef target() As Byte, value() As Byte)
-        If target IsNot Nothing Then
-            CryptographicOperations.ZeroMemory(target)
-        End If
-
-        target = CloneBytes(value)
-    End Sub
-
-    Private Shared Function CloneBytes(value() As Byte) As Byte()
-        If value Is Nothing OrElse value.Length = 0 Then
-            Return Array.Empty(Of Byte)()
-        End If
-
-        Dim clone(value.Length - 1) As Byte
-        Buffer.BlockCopy(value, 0, clone, 0, value.Length)
-        Return clone
     End Function
 
 End Class

@@ -228,7 +228,7 @@ Public Class UrlEntry
     ''' array is never kept. The value must not be the target array itself, because it would be
     ''' zeroed before it is copied.
     ''' </summary>
-    Private Shared Sub ReplaceSensitiveBytes(ByRef target() As Byte, value() As Byte)
+    Friend Shared Sub ReplaceSensitiveBytes(ByRef target() As Byte, value() As Byte)
         If target IsNot Nothing Then
             CryptographicOperations.ZeroMemory(target)
         End If
@@ -236,7 +236,7 @@ Public Class UrlEntry
         target = CloneBytes(value)
     End Sub
 
-    Private Shared Function CloneBytes(value() As Byte) As Byte()
+    Friend Shared Function CloneBytes(value() As Byte) As Byte()
         If value Is Nothing OrElse value.Length = 0 Then
             Return Array.Empty(Of Byte)()
         End If
