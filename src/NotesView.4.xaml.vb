@@ -109,7 +109,7 @@ Partial Public Class NotesView
     ''' previous A (active) and B (inactive) and the dialog returning only C, the result is C, then
     ''' A inactive with changedAtUtc, then B with its old timestamp.
     ''' </summary>
-    Private Shared Function MergeStructureAreasWithInactiveDefinitions(previousAreas As IEnumerable(Of VaultAreaDefinition), dialogAreas As IEnumerable(Of VaultAreaDefinition), changedAtUtc As DateTime) As List(Of VaultAreaDefinition)
+    Friend Shared Function MergeStructureAreasWithInactiveDefinitions(previousAreas As IEnumerable(Of VaultAreaDefinition), dialogAreas As IEnumerable(Of VaultAreaDefinition), changedAtUtc As DateTime) As List(Of VaultAreaDefinition)
         Dim mergedAreas As New List(Of VaultAreaDefinition)()
         Dim submittedAreaIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
@@ -150,7 +150,7 @@ Partial Public Class NotesView
     ''' Same rules as the area merge: submitted categories first, missing ones kept as inactive, and
     ''' the timestamp is bumped only when a category was active before.
     ''' </summary>
-    Private Shared Function MergeStructureCategoriesWithInactiveDefinitions(previousCategories As IEnumerable(Of VaultCategoryDefinition), dialogCategories As IEnumerable(Of VaultCategoryDefinition), changedAtUtc As DateTime) As List(Of VaultCategoryDefinition)
+    Friend Shared Function MergeStructureCategoriesWithInactiveDefinitions(previousCategories As IEnumerable(Of VaultCategoryDefinition), dialogCategories As IEnumerable(Of VaultCategoryDefinition), changedAtUtc As DateTime) As List(Of VaultCategoryDefinition)
         Dim mergedCategories As New List(Of VaultCategoryDefinition)()
         Dim submittedCategoryIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
@@ -188,7 +188,7 @@ Partial Public Class NotesView
     ''' Changes the category objects in place. A category whose area is missing or inactive becomes
     ''' inactive with changedAtUtc. Categories with a blank AreaId are left untouched.
     ''' </summary>
-    Private Shared Sub DeactivateCategoriesOfInactiveAreas(areas As IEnumerable(Of VaultAreaDefinition), categories As IEnumerable(Of VaultCategoryDefinition), changedAtUtc As DateTime)
+    Friend Shared Sub DeactivateCategoriesOfInactiveAreas(areas As IEnumerable(Of VaultAreaDefinition), categories As IEnumerable(Of VaultCategoryDefinition), changedAtUtc As DateTime)
         If categories Is Nothing Then
             Return
         End If

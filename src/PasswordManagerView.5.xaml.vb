@@ -445,16 +445,23 @@ Partial Public Class PasswordManagerView
             HeimdallDialogService.ShowWarning("Tresor nicht geladen", "Bereiche und Kategorien können erst verwaltet werden, wenn die Passwortdatei vollständig geladen wurde.", Nothing)
             Return
         End If
+        ' Clones are taken before the window receives the live lists, so the merge compares
+        ' against the structure as it was when the window opened.
+        Dim previousAreas = _currentVault.Areas.Select(Function(areaDefinition) CloneArea(areaDefinition)).ToList()
+        Dim previousCategories = _currentVault.Categories.Select(Function(categoryDefinition) CloneCategory(categoryDefinition)).ToList()
         Dim structureWindow As New VaultStructureManagerWindow(_currentVault.Areas, _currentVault.Categories, BuildAreaUsageCounts(), BuildCategoryUsageCounts())
         Dim mainWindow = Window.GetWindow(Me)
         If mainWindow IsNot Nothing Then structureWindow.Owner = mainWindow
         Dim dialogResult As Boolean? = structureWindow.ShowDialog()
         If Not dialogResult.GetValueOrDefault(False) Then Return
 
-        ' From here on the vault holds the window's result lists. Every later step reads these
-        ' lists, so they must be assigned first.
-        _currentVault.Areas = structureWindow.ResultAreas.Select(Function(areaDefinition) CloneArea(areaDefinition)).ToList()
-        _currentVault.Categories = structureWindow.ResultCategories.Select(Function(categoryDefinition) CloneCategory(categoryDefinition)).ToList()
+        ' From here on the vault holds the window's result lists, with removed definitions kept
+        ' as inactive (as the notes and URL views do), so a sync does not bring them back. Every
+        ' later step reads these lists, so they must be assigned first.
+        Dim structureChangedAtUtc As DateTime = DateTime.UtcNow
+        _currentVault.Areas = NotesView.MergeStructureAreasWithInactiveDefinitions(previousAreas, structureWindow.ResultAreas, structureChangedAtUtc)
+        _currentVault.Categories = NotesView.MergeStructureCategoriesWithInactiveDefinitions(previousCategories, structureWindow.ResultCategories, structureChangedAtUtc)
+        NotesView.DeactivateCategoriesOfInactiveAreas(_currentVault.Areas, _currentVault.Categories, structureChangedAtUtc)
         If _currentVault.Settings Is Nothing Then _currentVault.Settings = New PasswordVaultSettingsPayload()
         Dim preferredFilterId As String = (If(_currentVault.Settings.PreferredAreaFilterId, String.Empty)).Trim()
         Dim preferredFilterArea As VaultAreaDefinition = FindAreaById(preferredFilterId)

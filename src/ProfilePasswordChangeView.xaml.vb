@@ -190,6 +190,7 @@ Public Class ProfilePasswordChangeView
         ConfigureToolTips()
         UpdateFooterVersion()
         AddHandler Loaded, AddressOf ProfilePasswordChangeView_Loaded
+        AddHandler Unloaded, AddressOf ProfilePasswordChangeView_Unloaded
         ResetPreflightDisplay()
         UpdatePasswordInputState()
     End Sub

@@ -29,6 +29,10 @@ Public Class DataFileTests
         Assert.False(dictionary.IsCommonPassword)
         Assert.Contains("kupplung", dictionary.DictionaryMatches)
 
+        Dim baseWords = PasswordAnalysisHelper.Analyze("Sonne-Haus 1")
+        Assert.Contains("sonne", baseWords.DictionaryMatches)
+        Assert.Contains("haus", baseWords.DictionaryMatches)
+
         Dim keyboard = PasswordAnalysisHelper.Analyze("Zm!qwertz#84")
         Assert.Contains("Tastaturmuster erkannt: qwertz", keyboard.DetectedPatterns)
     End Sub

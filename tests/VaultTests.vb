@@ -285,6 +285,56 @@ Public Class VaultTests
         Assert.Equal({"Bank"}, Titles(LoadPasswordVault(other)))
     End Function
 
+    ''' <summary>
+    ''' A copy from before the online cleanup still holds deletion markers: the side with the lower
+    ''' CleanupGeneration contributes none, so the history stays empty on both devices.
+    ''' </summary>
+    <Fact>
+    Public Async Function CleanupIsNotUndoneByACopyFromBeforeIt() As Task
+        Dim folder = NewFolder()
+        Dim settings = Storage("FTP")
+        Dim first = IO.Path.Combine(folder, "erster.hpv")
+        Dim second = IO.Path.Combine(folder, "zweiter.hpv")
+        Dim vault = CreatePasswordVault(first, "Bank", "Alt")
+        DeleteEntry(vault, "Alt")
+        SavePasswordVault(first, vault)
+        File.Copy(first, second)
+        Assert.True((Await PasswordVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "tresor.hpv", first, FilePassword)).Success)
+        Assert.True((Await PasswordVaultOnlineSyncService.CleanupTombstonesOnlineAsync(settings, "tresor.hpv", first, FilePassword)).Success)
+
+        Dim older = Await PasswordVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "tresor.hpv", second, FilePassword)
+        Dim again = Await PasswordVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "tresor.hpv", first, FilePassword)
+
+        Assert.True(older.Success AndAlso again.Success, older.Message & again.Message)
+        For Each path In {first, second}
+            Dim result = LoadPasswordVault(path)
+            Assert.Empty(result.Tombstones)
+            Assert.Equal({"Bank"}, Titles(result))
+            Assert.Equal(1L, result.CleanupGeneration)
+        Next
+
+        first = IO.Path.Combine(folder, "erster.hnv")
+        second = IO.Path.Combine(folder, "zweiter.hnv")
+        Dim notes As NotesVaultPayload = Nothing
+        Dim reason As String = Nothing
+        Assert.True(NotesVaultFileService.CreateNewVaultFile(first, Nothing, FilePassword, notes, reason), reason)
+        notes.Entries.Add(New NoteItemPayload() With {.AreaId = notes.Areas(0).Id, .Title = "Einkauf"})
+        notes.Tombstones.Add(New VaultItemTombstonePayload() With {.ItemType = "Notes", .DeletedAtUtc = DateTime.UtcNow})
+        Assert.True(NotesVaultFileService.SaveVaultWithPassword(first, FilePassword, notes, reason), reason)
+        File.Copy(first, second)
+        Assert.True((Await NotesVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "notizen.hnv", first, FilePassword)).Success)
+        Assert.True((Await NotesVaultOnlineSyncService.CleanupTombstonesOnlineAsync(settings, "notizen.hnv", first, FilePassword)).Success)
+
+        Assert.True((Await NotesVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "notizen.hnv", second, FilePassword)).Success)
+        Assert.True((Await NotesVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "notizen.hnv", first, FilePassword)).Success)
+
+        For Each path In {first, second}
+            Assert.True(NotesVaultFileService.LoadVaultWithPassword(path, FilePassword, notes, reason), reason)
+            Assert.Empty(notes.Tombstones)
+            Assert.Equal("Einkauf", Assert.Single(notes.Entries).Title)
+        Next
+    End Function
+
     <Fact>
     Public Async Function AnotherVaultIdIsReportedAndCanAdoptTheOnlineVault() As Task
         Dim folder = NewFolder()

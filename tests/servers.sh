@@ -2,6 +2,7 @@
 # Starts the servers that the vault sync tests talk to, on 127.0.0.1 only:
 #   vsftpd   port 2121: FTP, and FTPS (AUTH TLS) with a self-signed certificate
 #   sshd     port 2222: SFTP (internal-sftp), password and key login
+#   stubs/update-server/serve.sh   port 443: HTTPS as updates.example, the stand-in update server
 # Installs Debian's vsftpd and openssh-server when missing. Running it again keeps the user,
 # password, keys and certificate and leaves servers that already listen alone.
 # The tests read host, ports and credentials from $DIR/env.
@@ -87,6 +88,7 @@ EOF
 listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 
 listening "$FTP_PORT" || /usr/sbin/vsftpd "$DIR/vsftpd.conf"
+bash "$(dirname "$0")/../stubs/update-server/serve.sh"
 listening "$SFTP_PORT" || /usr/sbin/sshd -f "$DIR/sshd_config"
 
 for _ in $(seq 50); do

@@ -257,13 +257,17 @@ Public NotInheritable Class QuickCryptHotkeyService
     ''' </summary>
     Private Shared Async Function DecryptAsync(text As String, data As QuickCryptProfilePayload, point As QuickCryptNative.POINT) As Task(Of String)
         Dim packet = QuickCryptCryptoService.Parse(text, "HQC1:")
-        Dim password As String = Nothing
-        If QuickCryptCryptoService.RequiresPassword(packet, data) Then
-            Dim prompt As New QuickCryptPromptWindow(True, Nothing, Nothing, point)
-            If Not prompt.ShowDialog().GetValueOrDefault() Then Return Nothing
-            password = prompt.PasswordResult
-            prompt.PasswordResult = Nothing
+        If Not QuickCryptCryptoService.RequiresPassword(packet, data) Then
+            Try
+                Return Await QuickCryptCryptoService.DecryptAsync(text, data, Nothing, "HQC1:")
+            Catch ex As Exception When packet.Mode = 2
+                ' A password-made text that the stored keys cannot open: the password is asked for.
+            End Try
         End If
+        Dim prompt As New QuickCryptPromptWindow(True, Nothing, Nothing, point)
+        If Not prompt.ShowDialog().GetValueOrDefault() Then Return Nothing
+        Dim password As String = prompt.PasswordResult
+        prompt.PasswordResult = Nothing
         Return Await QuickCryptCryptoService.DecryptAsync(text, data, password, "HQC1:")
     End Function
 

@@ -15,7 +15,7 @@ Namespace Helpers
         Private Const CommonPasswordsFileName As String = "heimdall-common-passwords-v1.txt"
         Private Const KeyboardPatternsFileName As String = "heimdall-keyboard-patterns-v1.txt"
 
-        Private Const GermanSha256 As String = "2056a185204a388d899fbf847c0eb700d4ce2570c1e1ec1bcb819418cbd6ee21"
+        Private Const GermanSha256 As String = "5d7e672ac7360a0276c46742758a7e6ea90a08e80de4435fd559fe014ac0525c"
         Private Const EnglishSha256 As String = "1b9fd6c9aeefd80b6e9d308567b269398d498aae575fb999e37d8441c60dc3a3"
         Private Const CommonPasswordsSha256 As String = "f83b49f90837094395786f571aacbe9636f094a38014f6854f415b3c1018f02f"
         Private Const KeyboardPatternsSha256 As String = "934313a72416d89693dcd3d170bdc36d504f6147814d07dc4a4937bebd72924c"

@@ -601,6 +601,17 @@ ByRef failureReason As String) As Boolean
         Dim localTombstones = BuildTombstoneMap(localVault.Tombstones)
         Dim onlineTombstones = BuildTombstoneMap(onlineVault.Tombstones)
 
+        ' A side with a higher CleanupGeneration has already purged old tombstones. The other
+        ' side's tombstones are left out of the merge, so purged deletion markers do not come
+        ' back, and that other side takes the merged state.
+        If localVault.CleanupGeneration > onlineVault.CleanupGeneration Then
+            onlineTombstones.Clear()
+            onlineChanged = True
+        ElseIf onlineVault.CleanupGeneration > localVault.CleanupGeneration Then
+            localTombstones.Clear()
+            localChanged = True
+        End If
+
         RemoveInternalEntryTombstoneCollisions(localEntries, localTombstones, result, isLocal:=True, changed:=localChanged)
         RemoveInternalEntryTombstoneCollisions(onlineEntries, onlineTombstones, result, isLocal:=False, changed:=onlineChanged)
 
@@ -721,6 +732,12 @@ ByRef failureReason As String) As Boolean
 
         localVault.Entries = RebuildEntriesPreservingLocalOrder(localEntryOrder, localEntries)
         localVault.Tombstones = RebuildTombstonesPreservingLocalOrder(localTombstoneOrder, localTombstones)
+
+        ' Both cleanup markers take the maximum of the two sides.
+        localVault.CleanupGeneration = Math.Max(localVault.CleanupGeneration, onlineVault.CleanupGeneration)
+        If NormalizeUtc(onlineVault.LastCleanupUtc) > NormalizeUtc(localVault.LastCleanupUtc) Then
+            localVault.LastCleanupUtc = onlineVault.LastCleanupUtc
+        End If
 
         result.FinalLocalEntryCount = localVault.Entries.Count
         result.FinalLocalTombstoneCount = localVault.Tombstones.Count

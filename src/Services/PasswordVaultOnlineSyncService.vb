@@ -876,6 +876,17 @@ Namespace Services
             Dim onlineTombstoneMap As Dictionary(Of String, VaultItemTombstonePayload) =
             BuildTombstoneMap(onlineVault.Tombstones)
 
+            ' A side with a higher CleanupGeneration has already purged old tombstones. The other
+            ' side's tombstones are left out of the merge, so purged deletion markers do not come
+            ' back, and that other side takes the merged state.
+            If localVault.CleanupGeneration > onlineVault.CleanupGeneration Then
+                onlineTombstoneMap.Clear()
+                onlineChanged = True
+            ElseIf onlineVault.CleanupGeneration > localVault.CleanupGeneration Then
+                localTombstoneMap.Clear()
+                localChanged = True
+            End If
+
             RemoveInternalEntryTombstoneCollisions(
             localEntryMap,
             localTombstoneMap,
@@ -1013,6 +1024,14 @@ Namespace Services
             RebuildTombstonesPreservingLocalOrder(
                 localTombstoneOrder,
                 localTombstoneMap)
+
+            ' Both cleanup markers take the maximum of the two sides.
+            localVault.CleanupGeneration =
+            Math.Max(localVault.CleanupGeneration, onlineVault.CleanupGeneration)
+
+            If NormalizeUtc(onlineVault.LastCleanupUtc) > NormalizeUtc(localVault.LastCleanupUtc) Then
+                localVault.LastCleanupUtc = onlineVault.LastCleanupUtc
+            End If
 
             result.FinalLocalEntryCount = localVault.Entries.Count
             result.FinalLocalTombstoneCount = localVault.Tombstones.Count
