@@ -1828,7 +1828,9 @@ Partial Public Class ArchiveScannerView
         If btnClearLog IsNot Nothing Then btnClearLog.IsEnabled = Not isBusy
 
         UpdatePasswordModeState()
+        Dim keptStatusText As String = If(txtBusyStatus Is Nothing, Nothing, txtBusyStatus.Text)
         UpdateArchiveStartZoneState()
+        If Not isBusy AndAlso txtBusyStatus IsNot Nothing Then txtBusyStatus.Text = keptStatusText
     End Sub
 
     Private Sub SetStatus(text As String)
