@@ -124,11 +124,10 @@ Public NotInheritable Class DashboardQuickAccessService
             Where(Function(id) Not String.IsNullOrWhiteSpace(id)).
             Select(AddressOf NormalizeLegacyActionId).
             Distinct(StringComparer.OrdinalIgnoreCase).
-            Take(MaximumFavorites).
             ToList()
 
         Dim knownIds As New HashSet(Of String)(Definitions.Select(Function(d) d.ActionId), StringComparer.OrdinalIgnoreCase)
-        normalizedIds = normalizedIds.Where(Function(id) knownIds.Contains(id)).ToList()
+        normalizedIds = normalizedIds.Where(Function(id) knownIds.Contains(id)).Take(MaximumFavorites).ToList()
 
         ' Unlike loading, errors while creating the folder or writing the file reach the caller.
         Dim directoryPath As String = Path.GetDirectoryName(StateFilePath)
