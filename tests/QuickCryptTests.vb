@@ -29,6 +29,11 @@ Public Class QuickCryptTests
         ' As the view does in QuickKey mode: no password, the selected stored key.
         Assert.False(QuickCryptCryptoService.RequiresPassword(QuickCryptCryptoService.Parse(withKey), data, key.KeyId))
         Assert.Equal("Geheimer Plan", Await QuickCryptCryptoService.DecryptAsync(withKey, data, Nothing, "HQC1:", key.KeyId))
+        ' With another QuickKey selected, the text needs its password.
+        Dim otherKey As New QuickCryptKeyPayload With {.KeyBytes = New Byte(31) {}, .PasswordSalt = New Byte(15) {}, .MemoryKiB = key.MemoryKiB, .Iterations = key.Iterations, .Parallelism = key.Parallelism}
+        Dim otherData As New QuickCryptProfilePayload()
+        otherData.Keys.Add(otherKey)
+        Assert.True(QuickCryptCryptoService.RequiresPassword(QuickCryptCryptoService.Parse(withKey), otherData, otherKey.KeyId))
         ' The QuickKey's own password opens its texts without the profile.
         Assert.Equal("Geheimer Plan", Await QuickCryptCryptoService.DecryptAsync(withKey, Nothing, "quickkey-passwort"))
         Await Assert.ThrowsAnyAsync(Of CryptographicException)(Function() QuickCryptCryptoService.DecryptAsync(withKey, Nothing, "falsch"))

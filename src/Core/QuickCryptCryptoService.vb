@@ -122,7 +122,7 @@ Public NotInheritable Class QuickCryptCryptoService
         ' password is left.
         If data Is Nothing OrElse data.Keys Is Nothing Then Return True
         Dim preferred = If(selectedKeyId, GetPreferredKeyId(data))
-        If data.Keys.Any(Function(k) String.Equals(k.KeyId, preferred, StringComparison.OrdinalIgnoreCase)) Then Return False
+        If data.Keys.Any(Function(k) String.Equals(k.KeyId, preferred, StringComparison.OrdinalIgnoreCase) AndAlso MatchesPasswordKey(k, packet)) Then Return False
         ' A fallback key counts only when its salt and parameters match the packet, because its
         ' bytes were derived from them.
         If data.Settings IsNot Nothing AndAlso data.Settings.TryOtherKeys Then Return Not data.Keys.Any(Function(k) MatchesPasswordKey(k, packet))
