@@ -176,6 +176,8 @@ Public NotInheritable Class UpdateCheckService
 
                 result.Manifest = manifest
                 result.AvailableVersion = FormatVersion(availableVersion)
+                ' Compare both versions with the same three parts as the installed version.
+                availableVersion = System.Version.Parse(result.AvailableVersion)
                 ' Only a strictly greater manifest version counts as an update. An equal version
                 ' gives False.
                 result.IsUpdateAvailable = availableVersion.CompareTo(currentVersion) > 0
