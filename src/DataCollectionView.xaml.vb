@@ -126,9 +126,15 @@ Partial Public Class DataCollectionView
         If String.IsNullOrWhiteSpace(folderPath) Then Return
         If Not Directory.Exists(folderPath) Then Return
 
-        ' The search covers all subfolders, and only the filtered files are handed on. The folder
+        ' The search covers all readable subfolders, and only the filtered files are handed on. The folder
         ' entry itself is not added.
-        Dim files As IEnumerable(Of String) = Directory.GetFiles(folderPath, "*.*", SearchOption.AllDirectories).Where(Function(f) IsAllowedFile(f))
+        Dim searchOptions As New EnumerationOptions() With {
+            .RecurseSubdirectories = True,
+            .IgnoreInaccessible = True,
+            .MatchType = MatchType.Win32,
+            .AttributesToSkip = CType(0, FileAttributes)
+        }
+        Dim files As IEnumerable(Of String) = Directory.GetFiles(folderPath, "*.*", searchOptions).Where(Function(f) IsAllowedFile(f))
         _session.AddFiles(files)
     End Sub
 
