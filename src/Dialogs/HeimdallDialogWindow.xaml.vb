@@ -447,6 +447,11 @@ Namespace Dialogs
             End If
 
             _countdownPausedByMouse = False
+
+            If _options.CountdownAction = HeimdallDialogCountdownAction.None Then
+                Return
+            End If
+
             UpdateCountdownText()
             ' Restarting the DispatcherTimer starts a full one-second interval. The remaining
             ' count resumes from where it was paused.
