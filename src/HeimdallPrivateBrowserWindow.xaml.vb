@@ -157,7 +157,8 @@ Partial Public Class HeimdallPrivateBrowserWindow
         End If
 
         Dim normalizedUrl As String = Nothing
-        If TryNormalizeHttpUrl(e.Uri, normalizedUrl) Then
+        If e.Uri IsNot Nothing AndAlso e.Uri.IndexOf("://", StringComparison.Ordinal) >= 0 AndAlso
+           TryNormalizeHttpUrl(e.Uri, normalizedUrl) Then
             If normalizedUrl.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
                 txtBrowserStatus.Text = "Private HTTPS-Sitzung · Seite wird geladen …"
             Else
