@@ -370,11 +370,11 @@ Public NotInheritable Class MetadataInspectionService
                 author = OfficeAttribute(element, "author", "personId", "authorId", "userId")
                 ' Up to 60 non-empty text fragments below the comment are joined with single
                 ' spaces. The names t and text are compared case-sensitively.
-                Dim fragments = element.Descendants().Where(Function(x) x.Name.LocalName = "t" OrElse x.Name.LocalName = "text").Select(Function(x) x.Value.Trim()).Where(Function(x) x.Length > 0).Take(60).ToList()
+                Dim fragments = element.Descendants().Where(Function(x) (x.Name.LocalName = "t" OrElse x.Name.LocalName = "text") AndAlso Not x.HasElements).Select(Function(x) x.Value.Trim()).Where(Function(x) x.Length > 0).Take(60).ToList()
                 commentText = String.Join(" ", fragments)
             ElseIf name = "cmauthor" OrElse name = "person" Then
                 role = "Kommentierende Person"
-                author = OfficeAttribute(element, "name", "displayName", "userId", "initials", "email")
+                author = OfficeAttribute(element, "name", "displayName", "author", "userId", "initials", "email")
             ElseIf name = "author" AndAlso element.Parent IsNot Nothing AndAlso String.Equals(element.Parent.Name.LocalName, "authors", StringComparison.OrdinalIgnoreCase) Then
                 role = "Kommentarautor"
                 author = element.Value.Trim()

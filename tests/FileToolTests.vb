@@ -209,6 +209,7 @@ Public Class FileToolTests
             {"docProps/app.xml", "<Properties xmlns=""http://schemas.openxmlformats.org/officeDocument/2006/extended-properties""><Company>Beispiel GmbH</Company></Properties>"},
             {"word/comments.xml", "<w:comments xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:comment w:id=""0"" w:author=""Max Prüfer""><w:p><w:r><w:t>Preis intern prüfen</w:t></w:r></w:p></w:comment></w:comments>"},
             {"word/_rels/document.xml.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/hyperlink"" Target=""file://server/intern/preise.xlsx"" TargetMode=""External""/></Relationships>"},
+            {"word/people.xml", "<w15:people xmlns:w15=""http://schemas.microsoft.com/office/word/2012/wordml""><w15:person w15:author=""Lea Lektor""/></w15:people>"},
             {"word/document.xml", "<w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:ins w:id=""1"" w:author=""Max Prüfer""><w:r><w:t>neu</w:t></w:r></w:ins></w:p></w:body></w:document>"}
         }
         Using zip = ZipFile.Open(document, ZipArchiveMode.Create)
@@ -228,6 +229,7 @@ Public Class FileToolTests
         Assert.Contains(("Kommentare", "Gespeicherter Kommentartext", "Preis intern prüfen", MetadataRiskLevel.PrivateData), found)
         Assert.Contains(("Verknüpfungen", "Externer Hyperlink", "file://server/intern/preise.xlsx", MetadataRiskLevel.PrivateData), found)
         Assert.Contains(("Persönlich", "Bearbeiter einer Word-Änderung", "Max Prüfer", MetadataRiskLevel.PrivateData), found)
+        Assert.Contains(("Persönlich", "Kommentierende Person: Name/Kennung", "Lea Lektor", MetadataRiskLevel.PrivateData), found)
         Assert.Empty(report.Warnings)
     End Sub
 
