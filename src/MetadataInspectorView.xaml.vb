@@ -185,6 +185,7 @@ Partial Public Class MetadataInspectorView : Inherits UserControl
         txtCriticalCount.Text = "–"
         txtCoverageLabel.Text = "Prüfung läuft ..."
         txtCoverage.Text = "Datei wird lokal untersucht ..."
+        txtCoverage.ToolTip = Nothing
         txtFileName.Text = Path.GetFileName(filePath)
         txtFilePath.Text = filePath
         txtEmptyState.Text = "Metadaten werden gelesen ..."
