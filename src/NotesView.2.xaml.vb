@@ -565,10 +565,10 @@ Partial Public Class NotesView
         ' If saving fails, the restored note stays in memory and is marked dirty so it can be
         ' saved again. A reload here would drop it, because the file no longer contains it.
         If Not SaveVaultFile(failureReason) Then
-            SetEditorDirty(True)
             RefreshEntryView()
             lstNotes.SelectedItem = deletedEntry
             LoadEditor(deletedEntry)
+            SetEditorDirty(True)
             SetStatus("Notiz wurde wiederhergestellt, konnte aber nicht gespeichert werden: " & failureReason)
             Return
         End If
