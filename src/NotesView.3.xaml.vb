@@ -461,9 +461,16 @@ Partial Public Class NotesView
         _currentVault.Areas.Add(area)
         ' Both lists are rebuilt so the new area appears in the editor and the filter. Clearing
         ' Items drops the selection, so it is set again afterwards.
+        Dim selectedFilterId = GetSelectedAreaFilterId()
         RefreshAreaEditorItems()
         RefreshAreaFilterItems()
-        SetAreaComboValue(area.Id, area.Name)
+        SelectAreaFilter(selectedFilterId)
+        _isLoadingStructureControls = True
+        Try
+            SetAreaComboValue(area.Id, area.Name)
+        Finally
+            _isLoadingStructureControls = False
+        End Try
 
         Return area
     End Function
