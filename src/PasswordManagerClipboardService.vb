@@ -48,6 +48,7 @@ Public NotInheritable Class PasswordManagerClipboardService
 
         Dim currentBytes As Byte() = Nothing
         Dim currentHash As Byte() = Nothing
+        Dim retry As Boolean = False
 
         Try
             If Not Clipboard.ContainsText(TextDataFormat.UnicodeText) Then Exit Sub
@@ -61,14 +62,21 @@ Public NotInheritable Class PasswordManagerClipboardService
             If currentHash.Length = _trackedHash.Length AndAlso CryptographicOperations.FixedTimeEquals(currentHash, _trackedHash) Then
                 Clipboard.Clear()
             End If
+        Catch ex As System.Runtime.InteropServices.ExternalException
+            ' The clipboard is held by another process: keeps the hash and tries again later.
+            retry = True
         Catch
         Finally
             SecureZero(currentBytes)
             SecureZero(currentHash)
-            ' The tracked hash is dropped on every tick, even if reading the clipboard fails, so
-            ' one copy clears at most once.
-            SecureZero(_trackedHash)
-            _trackedHash = Nothing
+            ' The tracked hash is dropped after the tick unless the clipboard could not be opened,
+            ' so one copy clears at most once.
+            If retry Then
+                _timer.Start()
+            Else
+                SecureZero(_trackedHash)
+                _trackedHash = Nothing
+            End If
         End Try
     End Sub
 
