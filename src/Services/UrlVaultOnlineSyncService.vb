@@ -1792,8 +1792,12 @@ Public NotInheritable Class UrlVaultOnlineSyncService
 
         finalResult.RemoteDisplayPath = remotePath
 
-        ' Nothing was purged, so no second upload is made.
+        ' Nothing was purged, so no second upload is made. The sync's own upload flags are reported
+        ' instead.
         If finalResult.CleanedTombstoneCount <= 0 Then
+            finalResult.OnlineChanged = syncResult.OnlineChanged
+            finalResult.OnlineUploaded = syncResult.OnlineUploaded
+
             Return finalResult
         End If
 
