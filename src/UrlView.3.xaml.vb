@@ -22,10 +22,10 @@ Partial Public Class UrlView
 
         Dim saveError As String = Nothing
         If Not SaveVaultFile(saveError) Then
-            SetEditorDirty(True)
             RefreshEntryView()
             lstUrls.SelectedItem = deletedEntry
             LoadEditor(deletedEntry)
+            SetEditorDirty(True)
             SetStatus("URL-Eintrag wurde wiederhergestellt, konnte aber nicht gespeichert werden: " & saveError)
             Return
         End If
@@ -484,7 +484,13 @@ Partial Public Class UrlView
         ' Rebuilding the lists clears the selection, so the new area is selected again afterwards.
         RefreshAreaEditorItems()
         RefreshAreaFilterItems()
-        SetAreaComboValue(area.Id, area.Name)
+        SelectAreaFilter(_persistedAreaFilterId)
+        _isLoadingStructureControls = True
+        Try
+            SetAreaComboValue(area.Id, area.Name)
+        Finally
+            _isLoadingStructureControls = False
+        End Try
 
         Return area
     End Function
