@@ -171,11 +171,11 @@ Partial Public Class UrlView
         End If
 
         Dim profileIdError As String = Nothing
+        Dim successMessage As String = "Online-URL-Tresor wurde lokal übernommen."
         If Not UpdateProfileVaultIdAfterOnlineAdoption(adoptionResult.OnlineVaultId, profileIdError) Then
-            SetStatus("Online-Tresor wurde lokal übernommen, aber die Tresor-ID im Profil konnte nicht aktualisiert werden: " & profileIdError)
+            successMessage = "Online-Tresor wurde lokal übernommen, aber die Tresor-ID im Profil konnte nicht aktualisiert werden: " & profileIdError
         End If
 
-        Dim successMessage As String = "Online-URL-Tresor wurde lokal übernommen."
         If Not String.IsNullOrWhiteSpace(adoptionResult.LocalBackupPath) Then
             successMessage &= " Lokale Sicherung: " & adoptionResult.LocalBackupPath
         End If
