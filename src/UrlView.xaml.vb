@@ -346,6 +346,7 @@ Partial Public Class UrlView
 
             ' The profile is written only when something changed. If the save fails, the error
             ' is reported but loading continues, because the vault is already open.
+            Dim profileSaveFailed = False
             If payloadChanged Then
                 failureReason = Nothing
                 If Not Services.ProfileFileService.SavePayloadWithRootSecret(
@@ -354,6 +355,7 @@ Partial Public Class UrlView
                     payload,
                     failureReason) Then
                     SetStatus($"URL-Tresor wurde geöffnet, aber die Profilzuordnung konnte nicht gespeichert werden: {failureReason}")
+                    profileSaveFailed = True
                 End If
             End If
 
@@ -363,10 +365,12 @@ Partial Public Class UrlView
             _isReady = True
             SetEditorDirty(False)
 
-            If _entries.Count = 0 Then
-                SetStatus("URL-Speicher bereit. Der URL-Tresor enthält keine Einträge.")
-            Else
-                SetStatus($"{_entries.Count.ToString(CultureInfo.InvariantCulture)} URL-Einträge geladen.")
+            If Not profileSaveFailed Then
+                If _entries.Count = 0 Then
+                    SetStatus("URL-Speicher bereit. Der URL-Tresor enthält keine Einträge.")
+                Else
+                    SetStatus($"{_entries.Count.ToString(CultureInfo.InvariantCulture)} URL-Einträge geladen.")
+                End If
             End If
 
             ' A caller can set this flag to load the vault without starting the automatic
