@@ -910,7 +910,7 @@ Public Class UsbDashboardView
     ''' <summary>
     ''' The default key file comes first, then other *.huk files in the Heimdall folder, then *.huk
     ''' files in the drive root. The default file also matches *.huk, so paths are checked for
-    ''' duplicates with case-sensitive comparison. With a three-letter pattern, GetFiles also
+    ''' duplicates with case-insensitive comparison. With a three-letter pattern, GetFiles also
     ''' matches longer extensions that start with "huk".
     ''' </summary>
     Private Function FindUsbKeyFiles() As List(Of String)
@@ -937,14 +937,14 @@ Public Class UsbDashboardView
 
                 If Directory.Exists(heimdallFolder) Then
                     For Each keyFilePath In Directory.GetFiles(heimdallFolder, "*.huk", SearchOption.TopDirectoryOnly)
-                        If Not result.Contains(keyFilePath) Then
+                        If Not result.Contains(keyFilePath, StringComparer.OrdinalIgnoreCase) Then
                             result.Add(keyFilePath)
                         End If
                     Next
                 End If
 
                 For Each keyFilePath In Directory.GetFiles(drive.RootDirectory.FullName, "*.huk", SearchOption.TopDirectoryOnly)
-                    If Not result.Contains(keyFilePath) Then
+                    If Not result.Contains(keyFilePath, StringComparer.OrdinalIgnoreCase) Then
                         result.Add(keyFilePath)
                     End If
                 Next
