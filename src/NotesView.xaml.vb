@@ -317,10 +317,12 @@ Partial Public Class NotesView
 
             ' A failed profile save is reported but not fatal. The vault stays open and the load
             ' still succeeds.
+            Dim profileSaveFailed = False
             If payloadChanged Then
                 failureReason = Nothing
                 If Not ProfileFileService.SavePayloadWithRootSecret(SessionManager.CurrentProfilePath, rootSecret, payload, failureReason) Then
                     SetStatus("Notiztresor wurde geöffnet, aber die Profilzuordnung konnte nicht gespeichert werden: " & failureReason)
+                    profileSaveFailed = True
                 End If
             End If
 
@@ -330,10 +332,12 @@ Partial Public Class NotesView
             _isReady = True
             SetEditorDirty(False)
 
-            If _entries.Count = 0 Then
-                SetStatus("Notizen bereit. Der Notiztresor enthält keine Einträge.")
-            Else
-                SetStatus(_entries.Count.ToString(CultureInfo.InvariantCulture) & " Notizen geladen.")
+            If Not profileSaveFailed Then
+                If _entries.Count = 0 Then
+                    SetStatus("Notizen bereit. Der Notiztresor enthält keine Einträge.")
+                Else
+                    SetStatus(_entries.Count.ToString(CultureInfo.InvariantCulture) & " Notizen geladen.")
+                End If
             End If
 
             ' Sync starts only after the vault is marked ready and the status is set.
