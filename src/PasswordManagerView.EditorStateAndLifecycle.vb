@@ -526,8 +526,4 @@ Partial Public Class PasswordManagerView
 
 #End Region
 
-#Region "Windows Form Designer generated code"
-
-#End Region
-
 End Class
