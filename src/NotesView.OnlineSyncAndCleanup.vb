@@ -183,14 +183,13 @@ Partial Public Class NotesView
         End If
 
         Dim errorMessage As String = Nothing
-        Dim profileWarning As String = Nothing
+        Dim statusMessage As String = "Online-Notiztresor wurde lokal übernommen."
         ' A failed profile update does not stop the reload, because the local vault file has
         ' already been replaced by the online copy.
         If Not UpdateProfileVaultIdAfterOnlineAdoption(adoptResult.OnlineVaultId, errorMessage) Then
-            profileWarning = "Online-Tresor wurde lokal übernommen, aber die Tresor-ID im Profil konnte nicht aktualisiert werden: " & errorMessage
+            statusMessage = "Online-Tresor wurde lokal übernommen, aber die Tresor-ID im Profil konnte nicht aktualisiert werden: " & errorMessage
         End If
 
-        Dim statusMessage As String = If(profileWarning, "Online-Notiztresor wurde lokal übernommen.")
         If Not String.IsNullOrWhiteSpace(adoptResult.LocalBackupPath) Then
             statusMessage &= " Lokale Sicherung: " & adoptResult.LocalBackupPath
         End If
