@@ -709,7 +709,7 @@ Partial Public Class SettingsView
         End If
 
         If String.IsNullOrWhiteSpace(privateKeyPath) Then
-            Return Activator.CreateInstance(sftpClientType, host, port, userName, password)
+            Return Services.SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, host, port, userName, password), host, port)
         End If
 
         Dim privateKeyFileType As Type = ResolveType("Renci.SshNet.PrivateKeyFile, Renci.SshNet")
@@ -736,7 +736,7 @@ Partial Public Class SettingsView
         authMethodsArray.SetValue(authenticationMethod, 0)
         Dim connectionInfo As Object = Activator.CreateInstance(connectionInfoType, host, port, userName, authMethodsArray)
 
-        Return Activator.CreateInstance(sftpClientType, New Object() {connectionInfo})
+        Return Services.SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, New Object() {connectionInfo}), host, port)
     End Function
 
     Private Function ResolveType(assemblyQualifiedName As String) As Type

@@ -420,6 +420,21 @@ Public Class VaultTests
         Assert.False(result.Success)
         Assert.False(String.IsNullOrWhiteSpace(result.Message))
         Assert.Equal(before, File.ReadAllBytes(path))
+
+        ' An SFTP server whose host key is not the one seen before for its address is not trusted.
+        settings = Storage("SFTP")
+        Dim knownHosts = IO.Path.Combine(Core.HeimdallPaths.AppDataDirectory, "SftpKnownHosts.txt")
+        Dim knownBefore = If(File.Exists(knownHosts), File.ReadAllText(knownHosts), Nothing)
+        Try
+            Directory.CreateDirectory(Core.HeimdallPaths.AppDataDirectory)
+            File.WriteAllText(knownHosts, $"{settings.OnlineHost}:{settings.OnlinePort} ssh-ed25519 {Convert.ToBase64String(New Byte(31) {}).TrimEnd("="c)}{Environment.NewLine}")
+            result = Await PasswordVaultOnlineSyncService.SyncOnlineVaultAsync(settings, "tresor.hpv", path, FilePassword)
+        Finally
+            If knownBefore Is Nothing Then File.Delete(knownHosts) Else File.WriteAllText(knownHosts, knownBefore)
+        End Try
+
+        Assert.False(result.Success)
+        Assert.Equal(before, File.ReadAllBytes(path))
     End Function
 
 #End Region

@@ -2025,7 +2025,7 @@ ByRef failureReason As String) As Boolean
         Dim keyPath = If(storage.SshPrivateKeyPath, String.Empty).Trim()
 
         If String.IsNullOrWhiteSpace(keyPath) Then
-            Return Activator.CreateInstance(sftpClientType, New Object() {host, port, username, password})
+            Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, New Object() {host, port, username, password}), host, port)
         End If
 
         Dim privateKeyFileType = ResolveType("Renci.SshNet.PrivateKeyFile, Renci.SshNet")
@@ -2058,7 +2058,7 @@ ByRef failureReason As String) As Boolean
         authMethods.SetValue(keyAuth, 0)
 
         Dim connectionInfo = Activator.CreateInstance(connectionInfoType, New Object() {host, port, username, authMethods})
-        Return Activator.CreateInstance(sftpClientType, New Object() {connectionInfo})
+        Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, New Object() {connectionInfo}), host, port)
     End Function
 
     Private Shared Sub EnsureSftpDirectoryExists(client As Object, remoteFolder As String)

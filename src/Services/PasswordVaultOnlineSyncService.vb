@@ -2943,12 +2943,15 @@ Namespace Services
             If(storage.SshPrivateKeyPath, String.Empty).Trim()
 
             If String.IsNullOrWhiteSpace(privateKeyPath) Then
-                Return Activator.CreateInstance(
+                Return SftpHostKeyTrust.Attach(
+                Activator.CreateInstance(
                 sftpClientType,
                 host,
                 port,
                 userName,
-                password)
+                password),
+                host,
+                port)
             End If
 
             Dim privateKeyFileType As Type =
@@ -3014,9 +3017,12 @@ Namespace Services
             connectionInfoType,
             New Object() {host, port, userName, authMethods})
 
-            Return Activator.CreateInstance(
+            Return SftpHostKeyTrust.Attach(
+            Activator.CreateInstance(
             sftpClientType,
-            New Object() {connectionInfo})
+            New Object() {connectionInfo}),
+            host,
+            port)
         End Function
 
         Private Shared Sub EnsureSftpDirectoryExists(

@@ -2549,7 +2549,7 @@ Namespace Services
             If sftpType Is Nothing Then Throw New InvalidOperationException("SFTP benötigt SSH.NET (Renci.SshNet).")
 
             If String.IsNullOrWhiteSpace(storage.SshPrivateKeyPath) Then
-                Return Activator.CreateInstance(sftpType, storage.OnlineHost, storage.OnlinePort, storage.OnlineUserName, If(storage.OnlinePassword, String.Empty))
+                Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpType, storage.OnlineHost, storage.OnlinePort, storage.OnlineUserName, If(storage.OnlinePassword, String.Empty)), storage.OnlineHost, storage.OnlinePort)
             End If
 
             Dim privateKeyFileType As Type = ResolveType("Renci.SshNet.PrivateKeyFile, Renci.SshNet")
@@ -2575,7 +2575,7 @@ Namespace Services
             Dim authenticationArray As Array = Array.CreateInstance(authenticationMethodType, 1)
             authenticationArray.SetValue(authentication, 0)
             Dim connectionInfo = Activator.CreateInstance(connectionInfoType, storage.OnlineHost, storage.OnlinePort, storage.OnlineUserName, authenticationArray)
-            Return Activator.CreateInstance(sftpType, connectionInfo)
+            Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpType, connectionInfo), storage.OnlineHost, storage.OnlinePort)
         End Function
         ''' <summary>
         ''' Type.GetType with an assembly-qualified name may load the assembly. The fallback

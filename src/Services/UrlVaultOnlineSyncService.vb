@@ -1857,7 +1857,7 @@ Public NotInheritable Class UrlVaultOnlineSyncService
         ' With no key path, password login is used. With a key path, only key login is offered and
         ' the password is not used.
         If String.IsNullOrWhiteSpace(keyPath) Then
-            Return Activator.CreateInstance(sftpClientType, host, port, userName, password)
+            Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, host, port, userName, password), host, port)
         End If
 
         Dim privateKeyFileType As Type = ResolveType("Renci.SshNet.PrivateKeyFile, Renci.SshNet")
@@ -1905,7 +1905,7 @@ Public NotInheritable Class UrlVaultOnlineSyncService
             authArray
         )
 
-        Return Activator.CreateInstance(sftpClientType, connectionInfo)
+        Return SftpHostKeyTrust.Attach(Activator.CreateInstance(sftpClientType, connectionInfo), host, port)
     End Function
 
     Private Shared Sub EnsureSftpDirectoryExists(client As Object, remoteFolder As String)
