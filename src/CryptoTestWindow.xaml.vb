@@ -193,13 +193,14 @@ Public Class CryptoTestWindow
                 Throw New InvalidOperationException("Alter Session-Key fehlt.")
             End If
 
-            newKeyBytes = Build32ByteKeyFromText(pwdNewRewrap.Password)
+            Dim newKdfInfo As HeimdallCrypto.KdfHeaderInfo = Nothing
+            newKeyBytes = Build32ByteKeyFromText(pwdNewRewrap.Password, newKdfInfo)
 
             HeimdallCrypto.RewrapFile(
                 txtDecryptInput.Text,
                 oldKeyBytes,
                 newKeyBytes,
-                Nothing
+                newKdfInfo
             )
 
             AppendLog("Rewrap erfolgreich: " & txtDecryptInput.Text)
@@ -236,16 +237,18 @@ Public Class CryptoTestWindow
         End Try
     End Sub
 
-    Private Function Build32ByteKeyFromText(ByVal value As String) As Byte()
-        Dim passwordBytes As Byte() = Encoding.UTF8.GetBytes(value)
+    Private Function Build32ByteKeyFromText(ByVal value As String, ByRef kdfInfo As HeimdallCrypto.KdfHeaderInfo) As Byte()
+        Dim derivationResult As KeyDerivationResult = KeyDerivationService.CreateDerivedKey(value)
 
-        Try
-            Using hasher As SHA256 = SHA256.Create()
-                Return hasher.ComputeHash(passwordBytes)
-            End Using
-        Finally
-            HeimdallCrypto.SecureZero(passwordBytes)
-        End Try
+        kdfInfo = New HeimdallCrypto.KdfHeaderInfo With {
+            .KdfName = derivationResult.KdfName,
+            .MemoryKiB = derivationResult.MemoryKiB,
+            .Iterations = derivationResult.Iterations,
+            .Parallelism = derivationResult.Parallelism,
+            .Salt = derivationResult.Salt
+        }
+
+        Return derivationResult.Key
     End Function
 
     Private Sub EnsureValue(ByVal value As String, ByVal message As String)
