@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Security.Cryptography
-Imports System.Text
 Imports Microsoft.Win32
 Imports WPFLernenUI.Heimdall.Core
 
